@@ -1,31 +1,31 @@
 Imports System.IO
-Imports InovarMais.Auxilio.ExportarAlunosParaCartoesJPM
-Imports InovarServices
-Imports InovarServices.EnsinoBasico
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarDal.SubSonicHelper.Provider
+Imports GalmelioMais.Auxilio.ExportarAlunosParaCartoesJPM
+Imports GalmelioServices
+Imports GalmelioServices.EnsinoBasico
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioDal.SubSonicHelper.Provider
 
 ''' <summary>
 ''' Task that exports the active school year's students. It passes that year and the "i9" folder
 ''' under the system temp path to API.ListarCaminhoFicheiro.
 ''' </summary>
 Public Class ExportarAlunosParaCartoesJPM
-    Implements ITaskInovar
+    Implements ITaskGalmelio
 
-    Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+    Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
         Get
             Return AppItem.Basico
         End Get
     End Property
 
-    Public ReadOnly Property Description As String Implements ITaskInovar.Description
+    Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
         Get
             Return "Exportar alunos para Cartão JPM"
         End Get
     End Property
 
-    Public Sub Run() Implements ITaskInovar.Run
+    Public Sub Run() Implements ITaskGalmelio.Run
         Dim api As API
         Dim anoLectivoService As New AnoLectivoService()
 
@@ -42,7 +42,7 @@ Public Class ExportarAlunosParaCartoesJPM
     ''' Every one of the ten BdItem keys is read, including databases this task never touches. A
     ''' missing key makes the dictionary indexer throw before any connection is set.
     ''' </summary>
-    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of InovarMais.Core.Shared.BdItem, String)) Implements InovarMais.Core.Shared.ITaskInovar.SetupDataConnections
+    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of GalmelioMais.Core.Shared.BdItem, String)) Implements GalmelioMais.Core.Shared.ITaskGalmelio.SetupDataConnections
         SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
         SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Ident))
         SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.Efa))
@@ -65,7 +65,7 @@ Public Class ExportarAlunosParaCartoesJPM
         SQL.SetConnectionString(BdItem.Sase, connections(BdItem.Sase))
     End Sub
 
-    Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+    Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
         Get
             Return "Exportar alunos para Cartão JPM"
         End Get

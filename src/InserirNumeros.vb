@@ -1,28 +1,28 @@
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions.Data
-Imports InovarMais.Core.Shared
-Imports InovarDal.SubSonicHelper.Provider
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Shared
+Imports GalmelioDal.SubSonicHelper.Provider
 
 ''' <summary>
 ''' Fills dbo.Numbers in the Imagens database with consecutive integers up to 1,000,000. It then
 ''' e-mails the resulting maximum.
 ''' </summary>
 Public Class InserirNumeros
-    Implements ITaskInovar
+    Implements ITaskGalmelio
 
-    Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+    Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
         Get
             Return AppItem.Basico
         End Get
     End Property
 
-    Public ReadOnly Property Description As String Implements ITaskInovar.Description
+    Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
         Get
             Return String.Empty
         End Get
     End Property
 
-    Public Sub Run() Implements ITaskInovar.Run
+    Public Sub Run() Implements ITaskGalmelio.Run
         ' A table that already reaches 1,000,000 ends the run. Any error here, such as the table
         ' not existing yet, is ignored and the fill goes ahead.
         Try
@@ -50,7 +50,7 @@ Public Class InserirNumeros
 
     End Sub
 
-    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of InovarMais.Core.Shared.BdItem, String)) Implements InovarMais.Core.Shared.ITaskInovar.SetupDataConnections
+    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of GalmelioMais.Core.Shared.BdItem, String)) Implements GalmelioMais.Core.Shared.ITaskGalmelio.SetupDataConnections
         SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
         SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Ident))
         SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.Efa))
@@ -73,7 +73,7 @@ Public Class InserirNumeros
         SQL.SetConnectionString(BdItem.Sase, connections(BdItem.Sase))
     End Sub
 
-    Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+    Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
         Get
             Return "Tabela números"
 

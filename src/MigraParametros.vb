@@ -1,35 +1,35 @@
 Imports System.Data
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions.Data
-Imports InovarMais.Core.Shared
-Imports InovarServices.EnsinoBasico
-Imports InovarDal.SubSonicHelper.Provider
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Shared
+Imports GalmelioServices.EnsinoBasico
+Imports GalmelioDal.SubSonicHelper.Provider
 
 ''' <summary>
 ''' Rebuilds three link tables from scratch. Each run empties them, then inserts one row per
 ''' parameter per school year, always with Disponivel = 1.
 ''' </summary>
 Public Class MigraParametros
-    Implements ITaskInovar
+    Implements ITaskGalmelio
     ''' <summary>
     ''' Shared across instances, so two runs in one process cannot interleave the deletes of one
     ''' with the inserts of another.
     ''' </summary>
     Private Shared _semaforo As New Object
 
-    Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+    Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
         Get
             Return AppItem.Basico
         End Get
     End Property
 
-    Public ReadOnly Property Description As String Implements ITaskInovar.Description
+    Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
         Get
             Return "Migrar parametros"
         End Get
     End Property
 
-    Public Sub Run() Implements ITaskInovar.Run
+    Public Sub Run() Implements ITaskGalmelio.Run
         SyncLock _semaforo
             Dim GUID = "b6808051-9129-4881-b12b-459cd78a9d5c"
             Dim log As New LogService(GUID, "")
@@ -117,7 +117,7 @@ Public Class MigraParametros
         End SyncLock
     End Sub
 
-    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of InovarMais.Core.Shared.BdItem, String)) Implements InovarMais.Core.Shared.ITaskInovar.SetupDataConnections
+    Public Sub SetupDataConnections(connections As System.Collections.Generic.Dictionary(Of GalmelioMais.Core.Shared.BdItem, String)) Implements GalmelioMais.Core.Shared.ITaskGalmelio.SetupDataConnections
         SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
         SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Ident))
         SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.Efa))
@@ -140,7 +140,7 @@ Public Class MigraParametros
         SQL.SetConnectionString(BdItem.Sase, connections(BdItem.Sase))
     End Sub
 
-    Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+    Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
         Get
             Return "Migrar parametros"
         End Get

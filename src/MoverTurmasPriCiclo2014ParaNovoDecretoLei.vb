@@ -1,9 +1,9 @@
-Imports InovarMais.Auxilio
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarServices.EnsinoBasico
-Imports InovarDal.DALENSINOBASICO
-Imports InovarDal
+Imports GalmelioMais.Auxilio
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioServices.EnsinoBasico
+Imports GalmelioDal.DALENSINOBASICO
+Imports GalmelioDal
 Imports SubSonic
 Imports ServiceStack.Text
 
@@ -166,13 +166,13 @@ Public Class MoverTurmasPriCiclo2014ParaNovoDecretoLei
 	Private Sub ReplaceMatrixOnClass(oldMatrixID As Integer, newMatrixID As Integer, classID As Integer)
 		Dim updateOfertaCurricular = String.Format("UPDATE M_OfertaCurricular SET FK_MatrizCurricular = {0}, ModifiedBy = '{1}', ModifiedOn = GETDATE() WHERE FK_MatrizCurricular = {2} AND FK_Turma = {3}",
 					newMatrixID, TaskName, oldMatrixID, classID)
-		SQL.X(BdItem.Inovar, updateOfertaCurricular)
+		SQL.X(BdItem.Galmelio, updateOfertaCurricular)
 	End Sub
 
 	Private Sub ReplaceMatrixOnMISIDiscipline(oldMatrixID As Integer, newMatrixID As Integer, classID As Integer)
 		Dim updateClasseDisciplina = String.Format("UPDATE D_DisciplinaTurmaMISI SET FK_MatrizCurricular = {0}, ModifiedBy = '{1}', ModifiedOn = GETDATE() WHERE FK_MatrizCurricular = {2} AND FK_Turma = {3}",
 					newMatrixID, TaskName, oldMatrixID, classID)
-		SQL.X(BdItem.Inovar, updateClasseDisciplina)
+		SQL.X(BdItem.Galmelio, updateClasseDisciplina)
 	End Sub
 
 	''' <summary>
@@ -182,7 +182,7 @@ Public Class MoverTurmasPriCiclo2014ParaNovoDecretoLei
 	Private Sub ReplaceMatrixOnParametro(oldMatrixID As Integer, newMatrixID As Integer, schoolYear As Integer)
 		Dim updateParamentro = String.Format("UPDATE C_ParametroCurriculoDisciplina SET FK_MatrizCurricular = {0}, ModifiedBy = '{1}', ModifiedOn = GETDATE() WHERE FK_MatrizCurricular = {2} AND AnoLectivoParametro = {3}",
 			newMatrixID, TaskName, oldMatrixID, schoolYear)
-		SQL.X(BdItem.Inovar, updateParamentro)
+		SQL.X(BdItem.Galmelio, updateParamentro)
 	End Sub
 
 	''' <summary>

@@ -1,6 +1,6 @@
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core.Extensions.Data
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions.Data
 
 Public Class NotificaGMAILSMTP
     Public Sub Run()

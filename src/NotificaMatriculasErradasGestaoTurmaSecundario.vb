@@ -1,6 +1,6 @@
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core.Extensions.Data
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions.Data
 
 ''' <summary>
 ''' Emails the process numbers of students whose secondary enrolments do not match the grades

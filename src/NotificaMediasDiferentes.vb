@@ -1,9 +1,9 @@
-Imports InovarDal
-Imports InovarDal.DALIDENT
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core.Extensions.Data
-Imports InovarMais.Core.Extensions.Collections
+Imports GalmelioDal
+Imports GalmelioDal.DALIDENT
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Extensions.Collections
 
 ''' <summary>
 ''' Runs at most once: a d_log row tagged with WhereHash marks the check as done, and every later
@@ -21,7 +21,7 @@ Public Class NotificaMediasDiferentes
         Dim possiveis = SQL.Q(BdItem.DPM, "select FK_Aluno from D_HabilitacoesSecundario where Despacho = 1", SQL.EmptyParam).Distinct(Of Integer)()
         If possiveis.Any Then
 
-            Dim serv As New InovarServices.GLOBAL_.UtilService
+            Dim serv As New GalmelioServices.GLOBAL_.UtilService
             Dim listaLinhas As New List(Of String)
 
             ' The IN list is built only inside the Any check, so it is never empty; the ids are
@@ -67,7 +67,7 @@ Public Class NotificaMediasDiferentes
     ''' or the average with the bonus grade if that is higher.
     ''' </summary>
     Function CalculaMediasCientificoOld(ByVal pkHabilitacao As Integer) As Double
-        Dim serv As New InovarServices.GLOBAL_.UtilService
+        Dim serv As New GalmelioServices.GLOBAL_.UtilService
 
         ' Type 6 is folded into type 5. Rows are sorted by type and then by grade descending, so
         ' each type's cap below keeps the highest grades.
@@ -195,7 +195,7 @@ Public Class NotificaMediasDiferentes
     ''' functions. Only the bonus formula differs.
     ''' </summary>
     Function CalculaMediasCientificoNew(ByVal pkHabilitacao As Integer) As Double
-        Dim serv As New InovarServices.GLOBAL_.UtilService
+        Dim serv As New GalmelioServices.GLOBAL_.UtilService
 
         Dim dt As DataTable = DALIDENT.DB.Select(HabilitacoesSecundarioNota.Columns.Fk_Disciplina, HabilitacoesSecundarioNota.Columns.Fk_GrupoOpcaoDisciplinar, "CASE WHEN (" & HabilitacoesSecundarioNota.Columns.Fk_TipoDisciplina & ") = 6 THEN 5 ELSE " & HabilitacoesSecundarioNota.Columns.Fk_TipoDisciplina & " END AS " & HabilitacoesSecundarioNota.Columns.Fk_TipoDisciplina, HabilitacoesSecundarioNota.Columns.NotaFinal) _
            .From(HabilitacoesSecundarioNota.Schema) _

@@ -1,8 +1,8 @@
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Shared
-Imports InovarServices.EnsinoBasico
-Imports InovarDal
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Shared
+Imports GalmelioServices.EnsinoBasico
+Imports GalmelioDal
 Imports i9.Telemetry.KeenIO
 Imports i9.Telemetry
 ''' <summary>
@@ -11,7 +11,7 @@ Imports i9.Telemetry
 ''' them.
 ''' </summary>
 Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
-	Implements ITaskInovar
+	Implements ITaskGalmelio
 
 #Region " Class 'Escola' "
 
@@ -24,14 +24,14 @@ Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
 
 #End Region
 
-	Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+	Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
 		Get
 
 			Return AppItem.EnsinoBasico
 		End Get
 	End Property
 
-	Public ReadOnly Property Description As String Implements ITaskInovar.Description
+	Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
 		Get
 
 			Return "Notifica sem existem faltas de apoios individuais sem sumários"
@@ -45,7 +45,7 @@ Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
 		End Get
 	End Property
 
-	Public Sub Run() Implements ITaskInovar.Run
+	Public Sub Run() Implements ITaskGalmelio.Run
 
 		With New LogService(Me.TaskName, "")
 
@@ -119,7 +119,7 @@ Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
 
 	End Function
 
-	Public Function GetIfHasBadData() As Boolean Implements ITaskInovar.GetIfHasBadData
+	Public Function GetIfHasBadData() As Boolean
 
 		Dim anoLectivoServices As New AnoLectivoService()
 
@@ -130,21 +130,21 @@ Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
 
 	End Function
 
-	Public Sub SetupDataConnections(connections As Generic.Dictionary(Of BdItem, String)) Implements ITaskInovar.SetupDataConnections
+	Public Sub SetupDataConnections(connections As Generic.Dictionary(Of BdItem, String)) Implements ITaskGalmelio.SetupDataConnections
 
 		' Every BdItem key read here must be present in connections, or the dictionary throws
 		' KeyNotFoundException. Both the SubSonic providers and the SQL helper get the same
 		' strings.
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Identificadores))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.ProvaEfa))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FichasDeModulos))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.MiSI))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissionais))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.CursosSegundaOportunidade))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.Notas))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Identificadores))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.ProvaEfa))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FichasDeModulos))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.MiSI))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissionais))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.CursosSegundaOportunidade))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.Notas))
 
 		SQL.SetConnectionString(BdItem.Basico, connections(BdItem.Basico))
 		SQL.SetConnectionString(BdItem.Identificadores, connections(BdItem.Identificadores))
@@ -159,7 +159,7 @@ Public Class NotificacaoDeFaltasDeApoiosIndividuaisSemFKSumario
 
 	End Sub
 
-	Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+	Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
 		Get
 
 			Return "Faltas de apoios individuais sem relação a um sumário"

@@ -1,14 +1,14 @@
-Imports InovarServices.EnsinoBasico
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Shared
-Imports InovarServices
+Imports GalmelioServices.EnsinoBasico
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Shared
+Imports GalmelioServices
 ''' <summary>
 ''' Finds H_Horario rows that are equal in every compared column. Run e-mails the duplicate groups,
 ''' and RunCleaning deletes all but the newest row of each group.
 ''' </summary>
 Public Class NotificacaoDeRegistosDuplicadosNosHorarios
-	Implements ITaskInovar
+	Implements ITaskGalmelio
 
 #Region " Class 'Column' "
 
@@ -26,14 +26,14 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 
 #End Region
 
-	Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+	Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
 		Get
 
 			Return AppItem.EnsinoBasico
 		End Get
 	End Property
 
-	Public ReadOnly Property Description As String Implements ITaskInovar.Description
+	Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
 		Get
 
 			Return "Notificar se existem registos de horários repetidos"
@@ -54,7 +54,7 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 		End Get
 	End Property
 
-	Public Sub Run() Implements ITaskInovar.Run
+	Public Sub Run() Implements ITaskGalmelio.Run
 
 		With New LogService(Me.TaskName, "")
 
@@ -122,12 +122,12 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 		' Both sides map NULL to the same substitute: a NULL Dia in the group becomes '19000101',
 		' and isnull(Dia,'19000101') matches it.
 		Using dt = SQL.Q(BdItem.Identificadores, query.FormatWith(String.Join(" and ", Me.ListarColunasAComparar() _
-																	.Select(Function(c) "isnull({0},{1})={2}".FormatWith(c.Nome, c.NullSQL, Me.EscapeToSQL(InovarMais.Core.Extensions.Data.DataRows.Try(Of Object)(dr, c.Nome, c.NullDataRow)))))))
+																	.Select(Function(c) "isnull({0},{1})={2}".FormatWith(c.Nome, c.NullSQL, Me.EscapeToSQL(GalmelioMais.Core.Extensions.Data.DataRows.Try(Of Object)(dr, c.Nome, c.NullDataRow)))))))
 			' Starting at 1 keeps the newest. For example, with 3 copies, rows 1 and 2 are
 			' deleted.
 			For i As Integer = 1 To dt.Rows.Count - 1
 				Dim dr2 As DataRow = dt.Rows(i)
-				SQL.X(BdItem.Identificadores, "delete h_horario where pk_horario={0}".FormatWith(InovarMais.Core.Extensions.Data.DataRows.Try(Of Integer)(dr2, "pk_horario", 0)))
+				SQL.X(BdItem.Identificadores, "delete h_horario where pk_horario={0}".FormatWith(GalmelioMais.Core.Extensions.Data.DataRows.Try(Of Integer)(dr2, "pk_horario", 0)))
 			Next
 		End Using
 
@@ -171,18 +171,18 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 
 	End Function
 
-	Public Sub SetupDataConnections(connections As Generic.Dictionary(Of BdItem, String)) Implements ITaskInovar.SetupDataConnections
+	Public Sub SetupDataConnections(connections As Generic.Dictionary(Of BdItem, String)) Implements ITaskGalmelio.SetupDataConnections
 
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Identificadores))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.ProvaEfa))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FichasDeModulos))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.MiSI))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissionais))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.CursosSegundaOportunidade))
-		InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.Notas))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Identificadores))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.ProvaEfa))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FichasDeModulos))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.MiSI))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissionais))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.CursosSegundaOportunidade))
+		GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.Notas))
 
 		SQL.SetConnectionString(BdItem.Basico, connections(BdItem.Basico))
 		SQL.SetConnectionString(BdItem.Identificadores, connections(BdItem.Identificadores))
@@ -197,7 +197,7 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 
 	End Sub
 
-	Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+	Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
 		Get
 
 			Return "Notificar se existem registos de horários repetidos"

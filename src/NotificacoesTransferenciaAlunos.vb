@@ -27,7 +27,7 @@ Public Class NotificacoesTransferenciaAlunos
         ' The endpoint set here replaces whatever address the client was configured with.
         ws.Endpoint.Address = New System.ServiceModel.EndpointAddress("https://services.example/TransferirAlunos/transferwebservice.asmx")
 
-        Dim escola As New GalmelioDal.DALIDENT.Escola()
+        Dim escola As New GalmelioDal.DALIDENT.Escola(1)
         Dim files = ws.GetListOfStudentFileNamesToCallingSchool(escola.CodigoEscola)
 
         Dim titulo = ""
@@ -66,7 +66,7 @@ Public Class NotificacoesTransferenciaAlunos
     ''' <summary>
     ''' Copies the SubSonic Ident default into SQL so both access paths share one database.
     ''' </summary>
-    Public Sub SetupDataConnections() Implements GalmelioMais.Core.Shared.ITaskGalmelio.SetupDataConnections
+    Public Sub SetupDataConnections()
         GalmelioMais.Core.SQL.SetConnectionString(GalmelioMais.Core.Shared.BdItem.Ident, GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.DefaultConnectionString)
     End Sub
 

@@ -1,29 +1,29 @@
-Imports InovarMais.Core
-Imports InovarMais.Core.Shared
-Imports InovarMais.Core.Extensions.Data
-Imports InovarServices
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Shared
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioServices
 
 ''' <summary>
 ''' Warns when AnosCriteriosAvaliacaoStructure in the Ident database holds 25000 rows or more. It
 ''' counts all rows.
 ''' </summary>
 Public Class NotificarCriteriosDuplicados
-    Implements ITaskInovar
+    Implements ITaskGalmelio
 
-    Public ReadOnly Property Application As AppItem Implements ITaskInovar.Application
+    Public ReadOnly Property Application As AppItem Implements ITaskGalmelio.Application
         Get
             Return AppItem.Basico
         End Get
     End Property
 
-    Public ReadOnly Property Description As String Implements ITaskInovar.Description
+    Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
         Get
             Return "Notificar critérios duplicados"
         End Get
     End Property
 
     ''' <summary>
-    ''' This id is not part of ITaskInovar. It is the key LogService uses to decide and record runs.
+    ''' This id is not part of ITaskGalmelio. It is the key LogService uses to decide and record runs.
     ''' </summary>
     Public ReadOnly Property TaskID As String
         Get
@@ -31,7 +31,7 @@ Public Class NotificarCriteriosDuplicados
         End Get
     End Property
 
-    Public Sub Run() Implements ITaskInovar.Run
+    Public Sub Run() Implements ITaskGalmelio.Run
         Dim log As New EnsinoBasico.LogService(TaskID, "")
         ' SetLog runs only after ForceRun returns, so an exception leaves the run unrecorded.
         If Not log.CanRunTask(TaskID, 30) Then Exit Sub
@@ -49,7 +49,7 @@ Public Class NotificarCriteriosDuplicados
         Dim query = "SELECT count(*) from AnosCriteriosAvaliacaoStructure"
         Dim numero = SQL.Q(BdItem.Ident, query, SQL.EmptyParam).FirstCell(Of Integer)(0)
 
-        Dim escola = New InovarDal.DALIDENT.Escola(1)
+        Dim escola = New GalmelioDal.DALIDENT.Escola(1)
 
         ' The comparison is inclusive: exactly 25000 rows already sends the email.
         If numero >= 25000 Then
@@ -64,17 +64,17 @@ Public Class NotificarCriteriosDuplicados
     ''' KeyNotFoundException. Both the SubSonic providers and SQL get the same strings, because
     ''' ForceRun queries through SQL.
     ''' </summary>
-    Public Sub SetupDataConnections(connections As Dictionary(Of BdItem, String)) Implements ITaskInovar.SetupDataConnections
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Ident))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.Efa))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FModulares))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.Misi))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissional))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.Recorrente))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.SASE))
+    Public Sub SetupDataConnections(connections As Dictionary(Of BdItem, String)) Implements ITaskGalmelio.SetupDataConnections
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections(BdItem.Basico))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections(BdItem.Ident))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections(BdItem.Efa))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections(BdItem.FModulares))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections(BdItem.Imagens))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections(BdItem.Misi))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections(BdItem.Pessoal))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections(BdItem.Profissional))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections(BdItem.Recorrente))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections(BdItem.SASE))
 
         '#### DEPRECADO APÒS USAR O SUBSONIC
         SQL.SetConnectionString(BdItem.Basico, connections(BdItem.Basico))
@@ -89,7 +89,7 @@ Public Class NotificarCriteriosDuplicados
         SQL.SetConnectionString(BdItem.SASE, connections(BdItem.SASE))
     End Sub
 
-    Public ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+    Public ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
         Get
             Return "Notificar critérios duplicados"
         End Get

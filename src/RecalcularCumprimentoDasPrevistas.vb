@@ -1,17 +1,17 @@
 Imports System.Data.SqlClient
-Imports InovarMais.Core.Extensions.Data
-Imports InovarDal
-Imports InovarMais.Core.Extensions
-Imports InovarServices
-Imports InovarServices.Semestres
-Imports InovarDal.DALIDENT
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions.Collections
-Imports InovarMais.Core.Shared
-Imports InovarDal.Dashboard
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioDal
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioServices
+Imports GalmelioServices.Semestres
+Imports GalmelioDal.DALIDENT
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions.Collections
+Imports GalmelioMais.Core.Shared
+Imports GalmelioDal.Dashboard
 
 Public Class RecalcularCumprimentoDasPrevistas
-    Implements InovarMais.Core.Shared.ITaskInovar
+    Implements GalmelioMais.Core.Shared.ITaskGalmelio
 
     ''' <summary>
     ''' ToTypedList fills this type by column name. The SQL aliases Id, P1, P2, P3 and IdProfessor
@@ -25,13 +25,13 @@ Public Class RecalcularCumprimentoDasPrevistas
         Public Property IdProfessor As Integer
     End Class
 
-    Public ReadOnly Property Application() As InovarMais.Core.Shared.AppItem Implements ITaskInovar.Application
+    Public ReadOnly Property Application() As GalmelioMais.Core.Shared.AppItem Implements ITaskGalmelio.Application
         Get
             Return AppItem.I
         End Get
     End Property
 
-    Public ReadOnly Property Description As String Implements ITaskInovar.Description
+    Public ReadOnly Property Description As String Implements ITaskGalmelio.Description
         Get
             Return "Recalcular cumprimento das previstas"
         End Get
@@ -41,7 +41,7 @@ Public Class RecalcularCumprimentoDasPrevistas
     ''' Computes school-wide lesson completion and the absence red line for the active school year,
     ''' then runs the per-teacher calculation.
     ''' </summary>
-    Sub Run()
+    Sub Run() Implements ITaskGalmelio.Run
         Try
             Dim anoLetivoAtivo As New AnoLectivo(AnoLectivo.Columns.Activo, 1)
             Dim anoAtual = anoLetivoAtivo.Ano
@@ -182,7 +182,7 @@ CalculaProfessores:
 
         Catch ex As Exception
             ' Failures are logged rather than rethrown, so the task itself does not fail.
-            Call New InovarServices.EnsinoBasico.LogService(Description, "").SetLog(ex.ToString())
+            Call New GalmelioServices.EnsinoBasico.LogService(Description, "").SetLog(ex.ToString())
         End Try
 
         ' This call sits outside the Try, so the per-teacher results are still computed after the
@@ -330,7 +330,7 @@ CalcAulasDados:
             NewModelPersistence.SerializeModel(dictPrevistas, CumprimentoDePrevistasProfessor.GenerateCumprimentosDePrevistasKey(anoLetivoAtivo.Ano))
 
         Catch ex As System.Exception
-            Call New InovarServices.EnsinoBasico.LogService(Description, "").SetLog(ex.ToString())
+            Call New GalmelioServices.EnsinoBasico.LogService(Description, "").SetLog(ex.ToString())
         End Try
     End Sub
 
@@ -338,17 +338,17 @@ CalcAulasDados:
     ''' connections must hold all ten BdItem keys; Item throws on any missing one. Both SubSonic
     ''' (DB.Select) and the SQL helper (SQL.Q) are used, so each needs its own connection string.
     ''' </summary>
-    Public Sub SetupDataConnections(ByVal connections As Dictionary(Of BdItem, String)) Implements ITaskInovar.SetupDataConnections
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections.Item(BdItem.Basico))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections.Item(BdItem.Ident))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections.Item(BdItem.EFA))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections.Item(BdItem.FormacaoModular))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections.Item(BdItem.Imagens))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections.Item(BdItem.MISI))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections.Item(BdItem.Pessoal))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections.Item(BdItem.Profissional))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections.Item(BdItem.Recorrente))
-        InovarDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections.Item(BdItem.SASE))
+    Public Sub SetupDataConnections(ByVal connections As Dictionary(Of BdItem, String)) Implements ITaskGalmelio.SetupDataConnections
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.SetDefaultConnectionString(connections.Item(BdItem.Basico))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Ident.SetDefaultConnectionString(connections.Item(BdItem.Ident))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Efa.SetDefaultConnectionString(connections.Item(BdItem.EFA))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.FModulares.SetDefaultConnectionString(connections.Item(BdItem.FormacaoModular))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.SetDefaultConnectionString(connections.Item(BdItem.Imagens))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Misi.SetDefaultConnectionString(connections.Item(BdItem.MISI))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Pessoal.SetDefaultConnectionString(connections.Item(BdItem.Pessoal))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Profissional.SetDefaultConnectionString(connections.Item(BdItem.Profissional))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Recorrente.SetDefaultConnectionString(connections.Item(BdItem.Recorrente))
+        GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Sase.SetDefaultConnectionString(connections.Item(BdItem.SASE))
 
         SQL.SetConnectionString(BdItem.Basico, connections.Item(BdItem.Basico))
         SQL.SetConnectionString(BdItem.Ident, connections.Item(BdItem.Ident))
@@ -362,7 +362,7 @@ CalcAulasDados:
         SQL.SetConnectionString(BdItem.SASE, connections.Item(BdItem.SASE))
     End Sub
 
-    ReadOnly Property TaskName As String Implements ITaskInovar.TaskName
+    ReadOnly Property TaskName As String Implements ITaskGalmelio.TaskName
         Get
             Return "Recalcular cumprimento das previstas"
         End Get

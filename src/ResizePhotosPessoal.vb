@@ -45,7 +45,7 @@ Public Class ResizePhotosPessoal
     ''' Copies the SubSonic defaults already in place into SQL, so both access paths point at the
     ''' same Imagens and Basico databases.
     ''' </summary>
-    Public Sub SetupDataConnections() Implements GalmelioMais.Core.Shared.ITaskGalmelio.SetupDataConnections
+    Public Sub SetupDataConnections()
         GalmelioMais.Core.SQL.SetConnectionString(GalmelioMais.Core.Shared.BdItem.Imagens, GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Imagens.DefaultConnectionString)
         GalmelioMais.Core.SQL.SetConnectionString(GalmelioMais.Core.Shared.BdItem.Basico, GalmelioDal.SubSonicHelper.Provider.SubsonicProviderHelpers.Basico.DefaultConnectionString)
     End Sub

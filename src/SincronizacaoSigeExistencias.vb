@@ -1,14 +1,14 @@
-Imports InovarServices.SIGE3WebServiceConn.Sige3Connection
+Imports GalmelioServices.SIGE3WebServiceConn.Sige3Connection
 Imports System.Data.OleDb
-Imports InovarDal
-Imports InovarMais.Core
-Imports InovarMais.Core.Extensions
-Imports InovarMais.Core.Extensions.Data
-Imports InovarMais.Core.Shared
-Imports InovarServices
-Imports InovarServices.Sige3ws36
-Imports InovarServices.SASE
-Imports InovarServices.SIGE3WebServiceConn
+Imports GalmelioDal
+Imports GalmelioMais.Core
+Imports GalmelioMais.Core.Extensions
+Imports GalmelioMais.Core.Extensions.Data
+Imports GalmelioMais.Core.Shared
+Imports GalmelioServices
+Imports GalmelioServices.Sige3ws36
+Imports GalmelioServices.SASE
+Imports GalmelioServices.SIGE3WebServiceConn
 
 Public Class SincronizacaoSigeExistencias
     Public Sub Run(Utilizador As String, UtilizadorLOG As String, PBar As ProgressReporter)

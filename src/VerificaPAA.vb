@@ -27,7 +27,7 @@ Public Class VerificaPAA
         End Get
     End Property
 
-    Public Sub Run()
+    Public Sub Run() Implements GalmelioMais.Core.Shared.ITaskGalmelio.Run
         ' Every exception is swallowed, so a failure sends no email and leaves no log entry.
         Try
             Dim ultimaAtividade, json, licencas, versoes As DataTable

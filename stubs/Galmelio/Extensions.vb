@@ -1,0 +1,53 @@
+' Stand-in for the framework's extension methods: only those the tasks call.
+Imports Microsoft.VisualBasic.CompilerServices
+
+Namespace GalmelioMais.Core.Extensions.Data
+
+    Public Module DataRows
+
+        ''' <summary>
+        ''' The column's value as text, or "" when it is missing or null.
+        ''' </summary>
+        <Extension>
+        Public Function [Try](row As DataRow, coluna As String) As String
+            Return [Try](row, coluna, "")
+        End Function
+
+        ''' <summary>
+        ''' The column's value converted to the default's type, or the default when it is missing,
+        ''' null or can't be converted.
+        ''' </summary>
+        <Extension>
+        Public Function [Try](Of T)(row As DataRow, coluna As String, valorPorDefeito As T) As T
+            If row Is Nothing OrElse Not row.Table.Columns.Contains(coluna) Then Return valorPorDefeito
+            Dim valor = row(coluna)
+            If valor Is Nothing OrElse IsDBNull(valor) Then Return valorPorDefeito
+            If GetType(T) Is GetType(Object) Then Return valor
+            Try
+                Return CType(Conversions.ChangeType(valor, GetType(T)), T)
+            Catch
+                Return valorPorDefeito
+            End Try
+        End Function
+
+    End Module
+
+    Public Module DataTables
+
+        <Extension>
+        Public Function FirstCell(Of T)(dt As DataTable, valorPorDefeito As T) As T
+            If dt.Rows.Count = 0 OrElse dt.Columns.Count = 0 Then Return valorPorDefeito
+            Return dt.Rows(0).Try(dt.Columns(0).ColumnName, valorPorDefeito)
+        End Function
+
+        ''' <summary>
+        ''' The distinct non-null values of one column, as integers, in the order they first appear.
+        ''' </summary>
+        <Extension>
+        Public Function Distinct(dt As DataTable, coluna As String) As List(Of Integer)
+            Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(coluna))).Select(Function(r) CInt(r(coluna))).Distinct().ToList()
+        End Function
+
+    End Module
+
+End Namespace

@@ -1,0 +1,62 @@
+' Test helper: a fresh SQLite file made from src/Schema.sql, joined to the tasks the way RunTask joins them.
+Imports GalmelioMais.Core.Shared
+
+<Assembly: CollectionBehavior(DisableTestParallelization:=True)>
+
+Public Class Bd
+
+    Public ReadOnly Ligacoes As New Dictionary(Of BdItem, String)
+    Public ReadOnly Ficheiro As String
+
+    Public Shared ReadOnly PastaMail As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mail")
+
+    Public Sub New()
+        Ficheiro = IO.Path.Combine(IO.Path.GetTempPath(), "ralrebex-" & Guid.NewGuid().ToString("N") & ".db")
+        For Each bd As BdItem In [Enum].GetValues(GetType(BdItem))
+            Ligacoes(bd) = "Data Source=" & Ficheiro
+        Next
+        X(IO.File.ReadAllText(IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "Schema.sql")))
+        RunTask.Program.Preparar(Ligacoes)
+        If IO.Directory.Exists(PastaMail) Then IO.Directory.Delete(PastaMail, True)
+    End Sub
+
+    ''' <summary>
+    ''' Runs a task's method as RunTask does.
+    ''' </summary>
+    Public Function Correr(classe As String, metodo As String, ParamArray args() As Object) As Object
+        Return RunTask.Program.Correr(Ligacoes, classe, metodo, args)
+    End Function
+
+    Public Sub X(sql As String)
+        Using conn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Ficheiro)
+            conn.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, conn)
+                cmd.ExecuteNonQuery()
+            End Using
+        End Using
+    End Sub
+
+    Public Function Q(sql As String) As DataTable
+        Using conn As New Mono.Data.Sqlite.SqliteConnection("Data Source=" & Ficheiro)
+            conn.Open()
+            Using cmd As New Mono.Data.Sqlite.SqliteCommand(sql, conn)
+                Dim dt As New DataTable
+                dt.Load(cmd.ExecuteReader())
+                Return dt
+            End Using
+        End Using
+    End Function
+
+    Public Function Valor(sql As String) As Object
+        Return Q(sql).Rows(0)(0)
+    End Function
+
+    ''' <summary>
+    ''' The mails sent since this database was made, as their files' text.
+    ''' </summary>
+    Public Shared Function Mails() As List(Of String)
+        If Not IO.Directory.Exists(PastaMail) Then Return New List(Of String)
+        Return IO.Directory.GetFiles(PastaMail).OrderBy(Function(f) IO.File.GetLastWriteTimeUtc(f)).Select(Function(f) IO.File.ReadAllText(f)).ToList()
+    End Function
+
+End Class

@@ -1,0 +1,28 @@
+-- The tables and columns the tasks touch, in their plainest form. Every database of the
+-- program lives in this one file: sqlite3 ralrebex.db < src/Schema.sql
+CREATE TABLE D_Log (PK_Log INTEGER PRIMARY KEY, IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT);
+CREATE TABLE D_Configuracao (Smtp TEXT);
+
+CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER);
+CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER);
+CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER);
+CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT);
+
+CREATE TABLE C_Curso (PK_Curso INTEGER PRIMARY KEY, NomeExtenso TEXT, Codigo_Interno INTEGER, CursoOficial INTEGER, FK_NivelEnsino INTEGER);
+CREATE TABLE C_Disciplina (PK_Disciplina INTEGER PRIMARY KEY, Nome TEXT);
+CREATE TABLE C_MatrizCurricular (PK_MatrizCurricular INTEGER PRIMARY KEY, FK_Curso INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER);
+CREATE TABLE C_CorrespondenciaTipoDisciplinasSecundario (PK_CorrespondenciaTipoDisciplinasSecundario INTEGER PRIMARY KEY, Fk_MatrizCurricular INTEGER, Fk_TipoDisciplina INTEGER);
+CREATE TABLE C_ParametroSecundario (PK_ParametroSecundario INTEGER PRIMARY KEY);
+CREATE TABLE C_ParametroCurriculoDisciplina (PK_ParametroCurriculoDisciplina INTEGER PRIMARY KEY, FK_MatrizCurricular INTEGER);
+CREATE TABLE C_ParametroAvaliacao (PK_ParametroAvaliacao INTEGER PRIMARY KEY, FK_Curso INTEGER);
+CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
+CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
+CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
+
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER);
+CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME);
+CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER);
+CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);
+CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
+CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
+CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
