@@ -52,11 +52,18 @@ Public Class Bd
     End Function
 
     ''' <summary>
-    ''' The mails sent since this database was made, as their files' text.
+    ''' The mails sent since this database was made, each as its headers and decoded body.
     ''' </summary>
     Public Shared Function Mails() As List(Of String)
         If Not IO.Directory.Exists(PastaMail) Then Return New List(Of String)
-        Return IO.Directory.GetFiles(PastaMail).OrderBy(Function(f) IO.File.GetLastWriteTimeUtc(f)).Select(Function(f) IO.File.ReadAllText(f)).ToList()
+        Return IO.Directory.GetFiles(PastaMail).OrderBy(Function(f) IO.File.GetLastWriteTimeUtc(f)).Select(AddressOf Ler).ToList()
+    End Function
+
+    Private Shared Function Ler(ficheiro As String) As String
+        Dim partes = IO.File.ReadAllText(ficheiro).Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)
+        Dim cabecalho = Text.RegularExpressions.Regex.Replace(partes(0), "=\?utf-8\?B\?(.*?)\?=", Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value)), Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Dim corpo = If(cabecalho.Contains("base64"), Text.Encoding.UTF8.GetString(Convert.FromBase64String(partes(1).Trim())), partes(1))
+        Return cabecalho & vbCrLf & vbCrLf & corpo
     End Function
 
 End Class

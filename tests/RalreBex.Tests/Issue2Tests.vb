@@ -12,3 +12,19 @@ Public Class ApagarDatasSituacaoSeMatriculadoTests
     End Sub
 
 End Class
+
+Public Class NotificaDL55Tests
+
+    <Fact>
+    Public Sub MailsOnlyWrongMatrices()
+        Dim bd As New Bd()
+        bd.X("insert into C_Curso values (1, 'Ciências e Tecnologias', 635, 1, 3); insert into C_Disciplina values (300, 'Matemática'), (202, 'Biologia');" &
+             "insert into C_MatrizCurricular values (10, 1, 300, 0), (11, 1, 202, 0); insert into C_CorrespondenciaTipoDisciplinasSecundario values (1, 10, 3), (2, 11, 3)")
+        bd.Correr("NotificaDL55", "Run")
+        Dim mail = Assert.Single(Bd.Mails())
+        Assert.Contains("Subject: DL55 info", mail)
+        Assert.Contains("PK_MatrizCurricular: 10 | NomeExtenso: Ciências e Tecnologias | Codigo_Interno: 635 | Curso: Matemática", mail)
+        Assert.DoesNotContain("Biologia", mail)
+    End Sub
+
+End Class

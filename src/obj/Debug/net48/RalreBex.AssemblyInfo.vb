@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+a2a5fdcb3c44fae3416728db8994f5c676a4d7f4"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+0becec5e41244ab56243569f74fca2c56c113c17"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
