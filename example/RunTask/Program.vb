@@ -3,7 +3,6 @@ Imports System.Configuration
 Imports GalmelioMais.Core
 Imports GalmelioMais.Core.Shared
 Imports GalmelioDal.SubSonicHelper.Provider
-Imports ServiceStack
 
 Public Module Program
 
@@ -19,7 +18,7 @@ Public Module Program
         Next
         Preparar(ligacoes)
         Dim resultado = Correr(ligacoes, args(0), If(args.Length > 1, args(1), "Run"), args.Skip(2).ToArray())
-        If resultado IsNot Nothing Then Console.WriteLine(resultado.ToJson())
+        If resultado IsNot Nothing Then Console.WriteLine(ServiceStack.Text.JsonSerializer.SerializeToString(resultado, resultado.GetType()))
         Return 0
     End Function
 

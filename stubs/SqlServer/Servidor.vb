@@ -32,7 +32,7 @@ Namespace SqlServer
 
         Public Function Traduzir(sql As String) As String
             sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "\b\w+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "[\w-]+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bdbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "'(\d{4})(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01])'", "'$1-$2-$3 00:00:00'")
             Return sql
@@ -62,13 +62,40 @@ Namespace SqlServer
         End Function
 
         Private Function Comando(conn As SqliteConnection, sql As String, parametros As IEnumerable(Of SqlClient.SqlParameter), transacao As SqliteTransaction) As SqliteCommand
-            Dim cmd As New SqliteCommand(Traduzir(sql), conn, transacao)
+            Dim texto = Traduzir(sql)
+            If Regex.IsMatch(texto, "\bjoin\b", RegexOptions.IgnoreCase) Then texto = QualificarJoins(conn, texto)
+            Dim cmd As New SqliteCommand(texto, conn, transacao)
             If parametros IsNot Nothing Then
                 For Each p In parametros
                     cmd.Parameters.Add(New SqliteParameter(p.ParameterName, Valor(p.Value)))
                 Next
             End If
             Return cmd
+        End Function
+
+        ''' <summary>
+        ''' SQL Server looks for an unqualified column of a JOIN's ON clause only in the tables joined so far,
+        ''' SQLite in every table of the statement: a column that several of them hold gets the first one's name.
+        ''' </summary>
+        Private Function QualificarJoins(conn As SqliteConnection, sql As String) As String
+            Dim tabelas As New List(Of KeyValuePair(Of String, HashSet(Of String)))
+            For Each m As Match In Regex.Matches(sql, "\b(?:from|join)\s+(\w+)(?:\s+(?:as\s+)?(?!(?:on|join|where|inner|left|right|group|order|union)\b)(\w+))?", RegexOptions.IgnoreCase)
+                Dim colunas As New HashSet(Of String)(StringComparer.OrdinalIgnoreCase)
+                Using cmd As New SqliteCommand("PRAGMA table_info(" & m.Groups(1).Value & ")", conn)
+                    Using reader = cmd.ExecuteReader()
+                        While reader.Read()
+                            colunas.Add(reader.GetString(1))
+                        End While
+                    End Using
+                End Using
+                tabelas.Add(New KeyValuePair(Of String, HashSet(Of String))(If(m.Groups(2).Success, m.Groups(2).Value, m.Groups(1).Value), colunas))
+            Next
+            Return Regex.Replace(sql, "\bon\s+.*?(?=\b(?:inner|left|right|join|where|group|order|union)\b|\)|$)",
+                Function(clausula) Regex.Replace(clausula.Value, "(?<![.@\w'])([A-Za-z_]\w*)(?![.(\w])",
+                    Function(coluna)
+                        Dim donos = tabelas.Where(Function(t) t.Value.Contains(coluna.Value)).ToList()
+                        Return If(donos.Count > 1, donos(0).Key & "." & coluna.Value, coluna.Value)
+                    End Function), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
         End Function
 
         ''' <summary>

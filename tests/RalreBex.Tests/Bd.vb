@@ -11,7 +11,7 @@ Public Class Bd
     Public Shared ReadOnly PastaMail As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mail")
 
     Public Sub New()
-        Ficheiro = IO.Path.Combine(IO.Path.GetTempPath(), "ralrebex-" & Guid.NewGuid().ToString("N") & ".db")
+        Ficheiro = IO.Path.Combine(IO.Path.GetTempPath(), "ralrebex_" & Guid.NewGuid().ToString("N") & ".db")
         For Each bd As BdItem In [Enum].GetValues(GetType(BdItem))
             Ligacoes(bd) = "Data Source=" & Ficheiro
         Next
@@ -61,9 +61,20 @@ Public Class Bd
 
     Private Shared Function Ler(ficheiro As String) As String
         Dim partes = IO.File.ReadAllText(ficheiro).Split({vbCrLf & vbCrLf}, 2, StringSplitOptions.None)
-        Dim cabecalho = Text.RegularExpressions.Regex.Replace(partes(0), "=\?utf-8\?B\?(.*?)\?=", Function(m) Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(1).Value)), Text.RegularExpressions.RegexOptions.IgnoreCase)
+        Dim cabecalho = Text.RegularExpressions.Regex.Replace(partes(0), "=\?utf-8\?([BQ])\?(.*?)\?=", AddressOf Palavra, Text.RegularExpressions.RegexOptions.IgnoreCase)
         Dim corpo = If(cabecalho.Contains("base64"), Text.Encoding.UTF8.GetString(Convert.FromBase64String(partes(1).Trim())), partes(1))
         Return cabecalho & vbCrLf & vbCrLf & corpo
+    End Function
+
+    Private Shared Function Palavra(m As Text.RegularExpressions.Match) As String
+        If m.Groups(1).Value.ToUpper() = "B" Then Return Text.Encoding.UTF8.GetString(Convert.FromBase64String(m.Groups(2).Value))
+        Dim bytes As New List(Of Byte)
+        Dim q = m.Groups(2).Value.Replace("_", " ")
+        Dim i = 0
+        While i < q.Length
+            If q(i) = "="c Then bytes.Add(Convert.ToByte(q.Substring(i + 1, 2), 16)) : i += 3 Else bytes.Add(CByte(AscW(q(i)))) : i += 1
+        End While
+        Return Text.Encoding.UTF8.GetString(bytes.ToArray())
     End Function
 
 End Class

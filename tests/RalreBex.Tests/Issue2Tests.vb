@@ -28,3 +28,70 @@ Public Class NotificaDL55Tests
     End Sub
 
 End Class
+
+Public Class CopiaNotasClassificacaoInternaParaTerceiroPeriodoSecundarioTests
+
+    <Fact>
+    Public Sub WrongPasswordReturnsFalseAndChangesNothing()
+        Dim bd As New Bd()
+        bd.X("insert into M_Turma values (1, 2020, 14); insert into M_Matricula (PK_Matricula, FK_Turma) values (1, 1); insert into M_LinhaMatricula values (1, 1, 1);" &
+             "insert into M_LinhaMatriculaNotas (PK_LinhaMatriculaNota, FK_LinhaMatricula, Nota3P) values (1, 1, '12'); insert into M_LinhaMatriculaNotasSecundario values (1, 1, '15')")
+        Assert.False(bd.Correr("CopiaNotasClassificacaoInternaParaTerceiroPeriodoSecundario", "Run", 2020, "errada"))
+        Assert.Equal("12", bd.Valor("select Nota3P from M_LinhaMatriculaNotas"))
+    End Sub
+
+End Class
+
+Public Class MigraParametrosTests
+
+    <Fact>
+    Public Sub RebuildsLinkTablesOnceLeavingYear4Out()
+        Dim bd As New Bd()
+        bd.X("insert into C_ParametroSecundario values (1); insert into D_NomeAnoEscolar values (1, 1), (4, 1), (5, 2);" &
+             "insert into C_Curso (PK_Curso, FK_NivelEnsino) values (10, 1), (20, 2); insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Curso) values (100, 10);" &
+             "insert into C_ParametroCurriculoDisciplina values (1000, 100); insert into C_ParametroAvaliacao values (8, 20);" &
+             "insert into C_ParametroSecundarioAnoEscolar values (99, 99, 0)")
+        bd.Correr("MigraParametros", "Run")
+        Assert.Equal("1-14 1-15 1-16", String.Join(" ", bd.Q("select FK_Parametro || '-' || FK_AnoEscolar from C_ParametroSecundarioAnoEscolar order by 1").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
+        Assert.Equal("1000-1", bd.Valor("select group_concat(FK_Parametro || '-' || FK_AnoEscolar) from C_ParametroCurriculoDisciplinaAnoEscolar"))
+        Assert.Equal("8-5", bd.Valor("select group_concat(FK_Parametro || '-' || FK_AnoEscolar) from C_ParametroAvaliacaoAnoEscolar"))
+
+        bd.X("delete from C_ParametroAvaliacaoAnoEscolar")
+        bd.Correr("MigraParametros", "Run")
+        Assert.Equal(0L, bd.Valor("select count(*) from C_ParametroAvaliacaoAnoEscolar"))
+    End Sub
+
+End Class
+
+Public Class NotificaGMAILSMTPTests
+
+    <Fact>
+    Public Sub PastCutoffDoesNothing()
+        Dim bd As New Bd()
+        bd.X("insert into D_Configuracao values ('smtp.escola.example')")
+        bd.Correr("NotificaGMAILSMTP", "Run")
+        Assert.Empty(Bd.Mails())
+        Assert.Equal(0L, bd.Valor("select count(*) from D_Log"))
+    End Sub
+
+End Class
+
+Public Class NotificaMatriculasErradasGestaoTurmaSecundarioTests
+
+    <Fact>
+    Public Sub MailsEmptyGradesOfEachYearOnce()
+        Dim bd As New Bd()
+        bd.X("insert into M_Turma values (2, 2020, 15), (3, 2020, 16), (4, 2019, 15); insert into M_Matricula (PK_Matricula, FK_Turma, FK_Aluno) values (10, 2, 1), (20, 3, 2), (30, 4, 3);" &
+             "insert into M_OfertaCurricular values (10, 2, 300), (20, 3, 400), (30, 4, 300); insert into M_OfertaTurno values (10, 10, 1), (20, 20, 1), (30, 30, 1);" &
+             "insert into M_LinhaMatricula values (10, 10, 10), (20, 20, 20), (30, 30, 30); insert into C_MatrizCurricular values (300, 10, 50, 0), (400, 10, 60, 0);" &
+             "insert into C_CorrespondenciaTipoDisciplinasSecundario values (10, 300, 1), (20, 400, 3); insert into D_HabilitacoesSecundario values (1, 1, 1), (2, 2, 1), (3, 3, 1);" &
+             "insert into D_HabilitacoesSecundarioNotas values (1, 1, 50, 0, 1, '', null), (2, 2, 60, 0, 3, '14', null), (3, 3, 50, 0, 1, null, null);" &
+             "insert into I_IdentAluno values (1, 1001), (2, 2002), (3, 3003)")
+        bd.Correr("NotificaMatriculasErradasGestaoTurmaSecundario", "Run")
+        bd.Correr("NotificaMatriculasErradasGestaoTurmaSecundario", "Run")
+        Dim mail = Assert.Single(Bd.Mails())
+        Assert.Contains("Subject: Validação de matriculas erradas gestão de turmas", mail)
+        Assert.EndsWith("Alunos com situação inválida nas matriculas de 2020/21: 1001, 2002", mail)
+    End Sub
+
+End Class
