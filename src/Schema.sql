@@ -3,7 +3,9 @@
 CREATE TABLE D_Log (PK_Log INTEGER PRIMARY KEY, IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT);
 CREATE TABLE D_Configuracao (Smtp TEXT);
 
-CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER);
+CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER, Nome TEXT);
+CREATE TABLE I_AnoLectivo (PK_AnoLectivo INTEGER PRIMARY KEY, Ano INTEGER, Activo INTEGER);
+CREATE TABLE D_NotificacaoSistema (PK_NotificacaoSistema INTEGER PRIMARY KEY, Titulo TEXT, Mensagem TEXT, Remetente TEXT, CreatedOn DATETIME);
 CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER);
 CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER);
 CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT);
@@ -19,7 +21,7 @@ CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscola
 CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 
-CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER);
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Designacao TEXT);
 CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER);
 CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);

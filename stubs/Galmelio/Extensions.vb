@@ -51,3 +51,19 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Datas
+
+        ''' <summary>
+        ''' The date and time as dd/MM/yyyy HH:mm:ss.
+        ''' </summary>
+        <Extension>
+        Public Function To_ddmmyyyyhhmmss(data As Date) As String
+            Return data.ToString("dd\/MM\/yyyy HH:mm:ss")
+        End Function
+
+    End Module
+
+End Namespace
