@@ -26,3 +26,4 @@ CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricu
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
 CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
+CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT);
