@@ -19,11 +19,21 @@ CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscola
 CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 
-CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER);
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Designacao TEXT);
 CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER);
 CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);
+CREATE TABLE M_OfertaProfessor (PK_OfertaProfessor INTEGER PRIMARY KEY, FK_OfertaTurno INTEGER, FK_Professor INTEGER, Activo INTEGER);
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
 CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
 CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT);
+CREATE TABLE AnosCriteriosAvaliacaoStructure (Id INTEGER PRIMARY KEY, Json TEXT);
+
+CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT, NumeroTurno INTEGER, GrupoApoio TEXT, FK_Professor INTEGER, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_ActividadeNaoLectiva INTEGER, FK_ProfessorActividadeNaoLectiva INTEGER, FK_Sala INTEGER, FK_TipoDisciplina INTEGER, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
+CREATE TABLE C_AnoLectivoGrelha (PK_AnoLectivoGrelha INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE C_AnoLectivoTempoLectivo (PK_AnoLectivoTempoLectivo INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE M_MatriculaFalta (PK_MatriculaFalta INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE P_ProfessorSumario (PK_ProfessorSumario INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE P_SumariosNaoIntegrados (PK_SumarioNaoIntegrado INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE M_TempoLectivoTurma (PK_TempoLectivoTurma INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);

@@ -51,3 +51,27 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Strings
+
+        ''' <summary>
+        ''' String.Format with the text as the format.
+        ''' </summary>
+        <Extension>
+        Public Function FormatWith(texto As String, ParamArray args() As Object) As String
+            Return String.Format(texto, args)
+        End Function
+
+        ''' <summary>
+        ''' The text with each quote doubled, to go inside an SQL literal.
+        ''' </summary>
+        <Extension>
+        Public Function EscapeToSql(texto As String) As String
+            Return If(texto, "").Replace("'", "''")
+        End Function
+
+    End Module
+
+End Namespace

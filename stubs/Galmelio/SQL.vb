@@ -44,8 +44,8 @@ Namespace GalmelioMais.Core
             Return X(GetConnectionString(bd), sql, parametros)
         End Function
 
-        Public Function X(bd As BdItem, sql As String, timeout As Integer, parametros As IEnumerable(Of SqlParameter)) As Integer
-            Return X(GetConnectionString(bd), sql, parametros.ToArray())
+        Public Function X(bd As BdItem, sql As String, timeout As Integer, Optional parametros As IEnumerable(Of SqlParameter) = Nothing) As Integer
+            Return X(GetConnectionString(bd), sql, If(parametros, EmptyParam).ToArray())
         End Function
 
         Public Function X(ligacao As String, sql As String, ParamArray parametros() As SqlParameter) As Integer

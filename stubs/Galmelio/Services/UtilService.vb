@@ -12,6 +12,45 @@ Namespace GalmelioServices.GLOBAL_
             End Using
         End Function
 
+        ''' <summary>
+        ''' A time as "HH:mm" ("9:00" gives "09:00"); a blank one stays "", and what is no time stays as it is.
+        ''' </summary>
+        Public Function ListarHora(hora As String) As String
+            Dim partes = If(hora, "").Trim().Split(":"c)
+            Dim h, m As Integer
+            If partes.Length = 2 AndAlso Integer.TryParse(partes(0), h) AndAlso Integer.TryParse(partes(1), m) Then Return String.Format("{0:00}:{1:00}", h, m)
+            Return If(hora, "").Trim()
+        End Function
+
+        ''' <summary>
+        ''' The items in lists of at most that many, in order.
+        ''' </summary>
+        Public Function GetSplittedList(Of T)(lista As IEnumerable(Of T), tamanho As Integer) As List(Of List(Of T))
+            Dim partes As New List(Of List(Of T))
+            For Each item In lista
+                If partes.Count = 0 OrElse partes.Last().Count = tamanho Then partes.Add(New List(Of T))
+                partes.Last().Add(item)
+            Next
+            Return partes
+        End Function
+
+        ''' <summary>
+        ''' Copies every column the two tables share, the destination's key aside, from one record to the other.
+        ''' </summary>
+        Public Sub CopySubSonicTablesData(Of TFonte As {SubSonic.ActiveRecord(Of TFonte), New}, TDestino As {SubSonic.ActiveRecord(Of TDestino), New})(fonte As TFonte, destino As TDestino)
+            Dim colunasFonte = SubSonic.ActiveRecord(Of TFonte).Tabela.Columns.Select(Function(c) c.ColumnName).ToList()
+            For Each coluna In SubSonic.ActiveRecord(Of TDestino).Tabela.Columns.Skip(1)
+                If colunasFonte.Contains(coluna.ColumnName) Then destino.SetColumnValue(coluna.ColumnName, fonte.GetColumnValue(Of Object)(coluna.ColumnName))
+            Next
+        End Sub
+
+        ''' <summary>
+        ''' SQL that is true when the date column falls on that day, whatever its time.
+        ''' </summary>
+        Public Function SQLDateEqual(coluna As String, dia As Date) As String
+            Return "(" & coluna & " >= '" & dia.ToString("yyyyMMdd") & "' AND " & coluna & " < '" & dia.AddDays(1).ToString("yyyyMMdd") & "')"
+        End Function
+
     End Class
 
 End Namespace

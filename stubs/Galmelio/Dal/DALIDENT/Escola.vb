@@ -22,44 +22,28 @@ Namespace GalmelioDal.DALIDENT
             LoadByKey(keyID)
         End Sub
 
-        Public Sub New(columnName As String, columnValue As Object)
-            LoadByParam(columnName, columnValue)
-        End Sub
-
-        Public Property Fk_Dre As Integer
+        Public ReadOnly Property Fk_Dre As Integer
             Get
                 Return GetColumnValue(Of Integer)(Columns.Fk_Dre)
             End Get
-            Set(value As Integer)
-                SetColumnValue(Columns.Fk_Dre, value)
-            End Set
         End Property
 
-        Public Property Nif As String
+        Public ReadOnly Property Nif As String
             Get
                 Return GetColumnValue(Of String)(Columns.Nif)
             End Get
-            Set(value As String)
-                SetColumnValue(Columns.Nif, value)
-            End Set
         End Property
 
-        Public Property NomeEscola As String
+        Public ReadOnly Property NomeEscola As String
             Get
                 Return GetColumnValue(Of String)(Columns.NomeEscola)
             End Get
-            Set(value As String)
-                SetColumnValue(Columns.NomeEscola, value)
-            End Set
         End Property
 
-        Public Property CodigoEscola As String
+        Public ReadOnly Property CodigoEscola As String
             Get
                 Return GetColumnValue(Of String)(Columns.CodigoEscola)
             End Get
-            Set(value As String)
-                SetColumnValue(Columns.CodigoEscola, value)
-            End Set
         End Property
 
     End Class
