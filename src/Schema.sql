@@ -19,10 +19,20 @@ CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscola
 CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 
-CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER);
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Previstas1P INTEGER, Previstas2P INTEGER, Previstas3P INTEGER, FK_ProfessorDirectorTurma INTEGER);
 CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER);
-CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);
+CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER, Previstas1P INTEGER, Previstas2P INTEGER, Previstas3P INTEGER);
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
 CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
+
+CREATE TABLE I_AnoLectivo (PK_AnoLectivo INTEGER PRIMARY KEY, Ano INTEGER, Activo INTEGER, P1DataInicio DATETIME, P1DataFim DATETIME, P2DataInicio DATETIME, P2DataFim DATETIME, P3DataInicio DATETIME, P3DataFim DATETIME);
+CREATE TABLE M_OfertaProfessor (PK_OfertaProfessor INTEGER PRIMARY KEY, FK_OfertaTurno INTEGER, FK_Professor INTEGER);
+CREATE TABLE P_Professor (PK_Professor INTEGER PRIMARY KEY, Nome TEXT);
+CREATE TABLE P_ProfessorSumario (PK_ProfessorSumario INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_OfertaTurno INTEGER, FK_ProfessorQueFoiSubstituido INTEGER, FK_DisciplinaQueFoiSubstituida INTEGER, FK_OfertaTurnoDiscSubstituida INTEGER, DataSumario DATETIME, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE P_ProfessorPresenteSumario (PK_ProfessorPresenteSumario INTEGER PRIMARY KEY, FK_ProfessorSumario INTEGER, FK_Professor INTEGER);
+CREATE TABLE P_ProfessorFalta (PK_ProfessorFalta INTEGER PRIMARY KEY, FK_Professor INTEGER, Aplicacao TEXT, Dia DATETIME);
+CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_Professor INTEGER, FK_ActividadeNaoLectiva INTEGER, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE Ficheiros (Id TEXT PRIMARY KEY, Dados TEXT);
+CREATE TABLE PF_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER);

@@ -51,3 +51,77 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+' Dashboards and data warehouse (RecalcularCumprimentoDasPrevistas, RecalcularGraficos, RecarregaDataWareHouse).
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Dashboards
+
+        ''' <summary>
+        ''' The date as a 'yyyyMMdd' literal, which SQL Server reads the same in every language.
+        ''' </summary>
+        <Extension>
+        Public Function ToSqlDate(data As Date) As String
+            Return data.ToString("yyyyMMdd")
+        End Function
+
+        <Extension>
+        Public Function [Implements](tipo As Type, interfaceType As Type) As Boolean
+            Return tipo.GetInterfaces().Contains(interfaceType)
+        End Function
+
+        <Extension>
+        Public Sub TryDispose(Of T)(obj As T)
+            If TypeOf obj Is IDisposable Then DirectCast(obj, IDisposable).Dispose()
+        End Sub
+
+        ''' <summary>
+        ''' The value's Description attribute, or its name when it has none.
+        ''' </summary>
+        <Extension>
+        Public Function GetDescription(valor As [Enum]) As String
+            Dim atributo = valor.GetType().GetField(valor.ToString()).GetCustomAttributes(GetType(ComponentModel.DescriptionAttribute), False).Cast(Of ComponentModel.DescriptionAttribute).FirstOrDefault()
+            Return If(atributo Is Nothing, valor.ToString(), atributo.Description)
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Data
+
+    Public Module DashboardsData
+
+        ''' <summary>
+        ''' One T per row, each property filled from the column of the same name (any case).
+        ''' </summary>
+        <Extension>
+        Public Function ToTypedList(Of T As New)(dt As DataTable) As List(Of T)
+            Dim lista As New List(Of T)
+            For Each row As DataRow In dt.Rows
+                Dim item As New T
+                For Each p In GetType(T).GetProperties().Where(Function(x) x.CanWrite AndAlso dt.Columns.Contains(x.Name))
+                    If Not IsDBNull(row(p.Name)) Then p.SetValue(item, Conversions.ChangeType(row(p.Name), p.PropertyType))
+                Next
+                lista.Add(item)
+            Next
+            Return lista
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Collections
+
+    Public Module DashboardsCollections
+
+        <Extension>
+        Public Function [Try](Of TChave, TValor)(dicionario As IDictionary(Of TChave, TValor), chave As TChave, valorPorDefeito As TValor) As TValor
+            Dim valor As TValor = Nothing
+            Return If(dicionario.TryGetValue(chave, valor), valor, valorPorDefeito)
+        End Function
+
+    End Module
+
+End Namespace
