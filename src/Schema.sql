@@ -36,3 +36,4 @@ CREATE TABLE P_ProfessorFalta (PK_ProfessorFalta INTEGER PRIMARY KEY, FK_Profess
 CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_Professor INTEGER, FK_ActividadeNaoLectiva INTEGER, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE Ficheiros (Id TEXT PRIMARY KEY, Dados TEXT);
 CREATE TABLE PF_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER);
+CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT, UsaSemestres INTEGER, AnoInicialSemestres INTEGER);
