@@ -48,8 +48,8 @@ Public Class RecalcularCumprimentoDasPrevistas
 
             'Previstas
             'BUSCAR TOTAIS
-            Dim OfertasTurnoPrevistas As Data.DataTable = SQL.Q(BdItem.Basico, "select pk_ofertaturno, sum(M_OfertaTurno.previstas1p) P1,sum(M_OfertaTurno.previstas2p) P2,sum(M_OfertaTurno.previstas3p) P3 from m_turma join M_OfertaCurricular on PK_Turma = FK_Turma join M_OfertaTurno on PK_OfertaCurricular = FK_OfertaCurricular where AnoLectivo = " & anoAtual & " group by PK_OfertaTurno", SQL.EmptyParam)
-            Dim TurmaPrevistas As Data.DataTable = SQL.Q(BdItem.Basico, "select pk_turma, sum(previstas1p)P1, sum(previstas2p)P2, sum(previstas3p)P3 from m_turma where AnoLectivo = " & anoAtual & " group by pk_turma", SQL.EmptyParam)
+            Dim OfertasTurnoPrevistas As DataTable = SQL.Q(BdItem.Basico, "select pk_ofertaturno, sum(M_OfertaTurno.previstas1p) P1,sum(M_OfertaTurno.previstas2p) P2,sum(M_OfertaTurno.previstas3p) P3 from m_turma join M_OfertaCurricular on PK_Turma = FK_Turma join M_OfertaTurno on PK_OfertaCurricular = FK_OfertaCurricular where AnoLectivo = " & anoAtual & " group by PK_OfertaTurno", SQL.EmptyParam)
+            Dim TurmaPrevistas As DataTable = SQL.Q(BdItem.Basico, "select pk_turma, sum(previstas1p)P1, sum(previstas2p)P2, sum(previstas3p)P3 from m_turma where AnoLectivo = " & anoAtual & " group by pk_turma", SQL.EmptyParam)
 
             If OfertasTurnoPrevistas.Rows.Count = 0 And TurmaPrevistas.Rows.Count = 0 Then
                 ' Exit Sub leaves Run entirely, so CalcProfessores is not called when the year has
@@ -98,7 +98,7 @@ Public Class RecalcularCumprimentoDasPrevistas
                 Dim datainicio3p As Date = anoLetivoAtivo.P3DataInicio
                 Dim datafim3p As Date = anoLetivoAtivo.P3DataFim
 
-                For Each p As Data.DataRow In OfertasTurnoPrevistas.Rows
+                For Each p As DataRow In OfertasTurnoPrevistas.Rows
                     Dim Id = p.Try("pk_ofertaturno", 0)
                     Dim P1 = p.Try("P1", 0)
                     Dim P2 = p.Try("P2", 0)
@@ -110,7 +110,7 @@ Public Class RecalcularCumprimentoDasPrevistas
                     If P2 > 0 Then Turno2Momento.Add(Id)
                     If P3 > 0 Then Turno3Momento.Add(Id)
                 Next
-                For Each p As Data.DataRow In TurmaPrevistas.Rows
+                For Each p As DataRow In TurmaPrevistas.Rows
                     Dim Id = p.Try("pk_turma", 0)
                     Dim P1 = p.Try("P1", 0)
                     Dim P2 = p.Try("P2", 0)
@@ -140,7 +140,7 @@ CalculaProfessores:
             If MomentosSemSemestreDaDataSource IsNot Nothing AndAlso MomentosSemSemestreDaDataSource.Any Then condi = " and (" & String.Join(" or ", MomentosSemSemestreDaDataSource) & ")"
             ' Only summaries with a class, discipline and offer set, and with all three
             ' substitution keys at 0, are counted.
-            Dim aulasLecionadas As Data.DataTable = SQL.Q(BdItem.Basico, "select count(PK_ProfessorSumario) Aulas from P_ProfessorSumario join m_turma on FK_Turma = PK_Turma where FK_Turma <> 0 and FK_Disciplina <> 0 and FK_OfertaTurno <> 0 and FK_ProfessorQueFoiSubstituido = 0 and FK_DisciplinaQueFoiSubstituida=0 and FK_OfertaTurnoDiscSubstituida = 0 and AnoLectivo = " & anoAtual & condi, SQL.EmptyParam)
+            Dim aulasLecionadas As DataTable = SQL.Q(BdItem.Basico, "select count(PK_ProfessorSumario) Aulas from P_ProfessorSumario join m_turma on FK_Turma = PK_Turma where FK_Turma <> 0 and FK_Disciplina <> 0 and FK_OfertaTurno <> 0 and FK_ProfessorQueFoiSubstituido = 0 and FK_DisciplinaQueFoiSubstituida=0 and FK_OfertaTurnoDiscSubstituida = 0 and AnoLectivo = " & anoAtual & condi, SQL.EmptyParam)
 
             ' The school year runs from 1 September of Ano to 31 August of the following year.
             ' anoAtual + 1 is evaluated before the & concatenation. Only absences with Aplicacao
@@ -222,7 +222,7 @@ CalculaProfessores:
             Dim ofertasPorProfessor = SQL.Q(BdItem.Basico, "select pk_ofertaturno Id, sum(M_OfertaTurno.previstas1p) P1,sum(M_OfertaTurno.previstas2p) P2,sum(M_OfertaTurno.previstas3p) P3, FK_Professor IdProfessor from m_turma join M_OfertaCurricular on PK_Turma = FK_Turma join M_OfertaTurno on PK_OfertaCurricular = FK_OfertaCurricular join M_OfertaProfessor on PK_OfertaTurno = FK_OfertaTurno where AnoLectivo = " & anoAtual & " and FK_Professor IN (" & strProfessores & ") group by PK_OfertaTurno, FK_Professor", SQL.EmptyParam).ToTypedList(Of Previstas)()
             Dim prevProfessprDict As Dictionary(Of Integer, List(Of Previstas)) = ofertasPorProfessor.GroupBy(Function(x) x.IdProfessor).ToDictionary(Function(x) x.Key, Function(v) v.ToList())
 
-            Dim tvmPrevistas As Data.DataTable = SQL.Q(BdItem.Basico, "select pk_turma Id, sum(previstas1p)P1, sum(previstas2p)P2, sum(previstas3p)P3, FK_ProfessorDirectorTurma IdProfessor from m_turma where AnoLectivo = " & anoAtual & " and FK_ProfessorDirectorTurma IN (" & strProfessores & ") group by pk_turma, FK_ProfessorDirectorTurma", SQL.EmptyParam)
+            Dim tvmPrevistas As DataTable = SQL.Q(BdItem.Basico, "select pk_turma Id, sum(previstas1p)P1, sum(previstas2p)P2, sum(previstas3p)P3, FK_ProfessorDirectorTurma IdProfessor from m_turma where AnoLectivo = " & anoAtual & " and FK_ProfessorDirectorTurma IN (" & strProfessores & ") group by pk_turma, FK_ProfessorDirectorTurma", SQL.EmptyParam)
             Dim tvmDtPrevist = tvmPrevistas.ToTypedList(Of Previstas)()
             Dim turmasDtList As Dictionary(Of Integer, List(Of Previstas)) = tvmDtPrevist.GroupBy(Function(x) x.IdProfessor).ToDictionary(Function(x) x.Key, Function(v) v.ToList())
 
@@ -300,7 +300,7 @@ CalcAulasDados:
                     If dsPrevistas IsNot Nothing AndAlso dsPrevistas.Any Then condi = " and (" & String.Join(" or ", dsPrevistas) & ")"
                     ' The join on P_ProfessorPresenteSumario attributes each summary to the
                     ' teacher recorded as present, not to the offer's assigned teacher.
-                    Dim aulasLecionadasProfessores As Data.DataTable = SQL.Q(BdItem.Basico, "select count(PK_ProfessorSumario) Aulas from P_ProfessorSumario join m_turma on FK_Turma = PK_Turma join P_ProfessorPresenteSumario p on PK_ProfessorSumario = FK_ProfessorSumario where FK_Turma <> 0 and FK_Disciplina <> 0 and FK_OfertaTurno <> 0 and FK_ProfessorQueFoiSubstituido = 0 and FK_DisciplinaQueFoiSubstituida=0 and FK_OfertaTurnoDiscSubstituida = 0 and AnoLectivo = " & anoAtual & " and p.FK_Professor = " & idProfessor & condi, SQL.EmptyParam)
+                    Dim aulasLecionadasProfessores As DataTable = SQL.Q(BdItem.Basico, "select count(PK_ProfessorSumario) Aulas from P_ProfessorSumario join m_turma on FK_Turma = PK_Turma join P_ProfessorPresenteSumario p on PK_ProfessorSumario = FK_ProfessorSumario where FK_Turma <> 0 and FK_Disciplina <> 0 and FK_OfertaTurno <> 0 and FK_ProfessorQueFoiSubstituido = 0 and FK_DisciplinaQueFoiSubstituida=0 and FK_OfertaTurnoDiscSubstituida = 0 and AnoLectivo = " & anoAtual & " and p.FK_Professor = " & idProfessor & condi, SQL.EmptyParam)
                     Dim faltasProfessor As Integer = SQL.Q(BdItem.Ident, "SELECT count(PK_ProfessorFalta) FROM P_ProfessorFalta where FK_Professor = " & idProfessor & " and Aplicacao = 'InovarAlunos' and dia between '" & anoAtual & "0901' and '" & anoAtual + 1 & "0831'", SQL.EmptyParam).FirstCell(0)
 
                     Dim firstAulasLecionadas = aulasLecionadasProfessores.FirstCell(0)

@@ -35,15 +35,15 @@ Public Class RecalcularSumarioEmFalta
 
             Dim sumarios As New List(Of GalmelioDal.Dashboard.SumariosEmFalta)
 
-            For Each x In listaProfessor
+            For Each prof In listaProfessor
 
                 ' Teachers come only from the events themselves, so each count is at least 1 and
                 ' teachers with nothing missing are absent from the list.
-                Dim numEventosEmFalta = eventosEmFalta.FindAll(Function(y) y.ProfessorId = x.ProfessorId).Count
+                Dim numEventosEmFalta = eventosEmFalta.FindAll(Function(y) y.ProfessorId = prof.ProfessorId).Count
 
                 Dim sum As New GalmelioDal.Dashboard.SumariosEmFalta With {
-                    .idProfessor = x.ProfessorId,
-                    .professor = x.Professor,
+                    .idProfessor = prof.ProfessorId,
+                    .professor = prof.Professor,
                     .numSumariosEmFalta = numEventosEmFalta
                 }
 

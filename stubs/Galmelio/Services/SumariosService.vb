@@ -18,9 +18,8 @@ Namespace GalmelioServices.GLOBAL_
         ''' same class, subject, day and start time.
         ''' </summary>
         Public Function GetEventosEmFalta(inicio As Date, fim As Date, ano As Integer, idProfessor As Integer, incluirNaoLectivas As Boolean) As List(Of EventoEmFalta)
-            Dim ident = SQL.GetBdName(BdItem.Ident) & ".dbo."
-            Return SQL.Q(BdItem.Basico, "select h.FK_Professor ProfessorId, p.Nome Professor from " & ident & "H_Horario h join M_Turma t on t.PK_Turma = h.FK_Turma " &
-                         "join " & ident & "P_Professor p on p.PK_Professor = h.FK_Professor where t.AnoLectivo = @ano and h.Dia between @inicio and @fim " &
+            Return SQL.Q(BdItem.Basico, "select h.FK_Professor ProfessorId, p.Nome Professor from H_Horario h join M_Turma t on t.PK_Turma = h.FK_Turma " &
+                         "join P_Professor p on p.PK_Professor = h.FK_Professor where t.AnoLectivo = @ano and h.Dia between @inicio and @fim " &
                          "and (@idProfessor = 0 or h.FK_Professor = @idProfessor) and (@naoLectivas = 1 or isnull(h.FK_ActividadeNaoLectiva, 0) = 0) " &
                          "and not exists (select 1 from P_ProfessorSumario s where s.FK_Turma = h.FK_Turma and s.FK_Disciplina = h.FK_Disciplina and s.DataSumario = h.Dia and s.HoraInicio = h.HoraInicio) " &
                          "order by h.Dia, h.HoraInicio", SQL.Parameter("@ano", ano), SQL.Parameter("@inicio", inicio), SQL.Parameter("@fim", fim),

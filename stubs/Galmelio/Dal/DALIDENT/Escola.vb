@@ -5,7 +5,7 @@ Namespace GalmelioDal.DALIDENT
         Inherits SubSonic.ActiveRecord(Of Escola)
 
         Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("D_Escola", SubSonicHelper.Provider.SubsonicProviderHelpers.Ident,
-            Columns.Pk_Escola, Columns.Fk_Dre, Columns.Nif, Columns.NomeEscola, Columns.CodigoEscola)
+            Columns.Pk_Escola, Columns.Fk_Dre, Columns.Nif, Columns.NomeEscola, Columns.CodigoEscola, Columns.UsaSemestres, Columns.AnoInicialSemestres)
 
         Public Class Columns
             Public Const Pk_Escola As String = "PK_Escola"
@@ -13,6 +13,8 @@ Namespace GalmelioDal.DALIDENT
             Public Const Nif As String = "Nif"
             Public Const NomeEscola As String = "NomeEscola"
             Public Const CodigoEscola As String = "CodigoEscola"
+            Public Const UsaSemestres As String = "UsaSemestres"
+            Public Const AnoInicialSemestres As String = "AnoInicialSemestres"
         End Class
 
         Public Sub New()
@@ -60,6 +62,18 @@ Namespace GalmelioDal.DALIDENT
             Set(value As String)
                 SetColumnValue(Columns.CodigoEscola, value)
             End Set
+        End Property
+
+        Public ReadOnly Property UsaSemestres As Boolean
+            Get
+                Return GetColumnValue(Of Boolean)(Columns.UsaSemestres)
+            End Get
+        End Property
+
+        Public ReadOnly Property AnoInicialSemestres As Integer
+            Get
+                Return GetColumnValue(Of Integer)(Columns.AnoInicialSemestres)
+            End Get
         End Property
 
     End Class

@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("GalmelioServices"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+c57168f6b96f619fdca385a581dd290ff5beb2f5"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+c31beb5ebe6d677cce8d722a24b113a3891ccfff"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("GalmelioServices"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("GalmelioServices"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
