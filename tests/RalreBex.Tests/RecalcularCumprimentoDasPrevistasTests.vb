@@ -4,16 +4,16 @@ Public Class RecalcularCumprimentoDasPrevistasTests
     ' Summaries: offer 10 in P1, in P2 and in a gap between periods; offer 20 in P1 and in P3 (where it plans none).
     Private Shared Function Preparar(semestres As Integer) As Bd
         Dim bd As New Bd()
-        bd.X("insert into I_AnoLectivo values (1, 2024, 1, '2024-09-01 00:00:00', '2024-12-15 00:00:00', '2025-01-05 00:00:00', '2025-03-31 00:00:00', '2025-04-10 00:00:00', '2025-06-30 00:00:00');" &
+        bd.X("insert into I_AnoLectivo (PK_AnoLectivo, Ano, Activo, P1DataInicio, P1DataFim, P2DataInicio, P2DataFim, P3DataInicio, P3DataFim) values (1, 2024, 1, '2024-09-01 00:00:00', '2024-12-15 00:00:00', '2025-01-05 00:00:00', '2025-03-31 00:00:00', '2025-04-10 00:00:00', '2025-06-30 00:00:00');" &
              "insert into D_Escola (PK_Escola, UsaSemestres, AnoInicialSemestres) values (1, " & semestres & ", 2024);" &
-             "insert into P_Professor values (1, 'Ana'), (2, 'Rui'); insert into M_Turma (PK_Turma, AnoLectivo, FK_ProfessorDirectorTurma) values (1, 2024, 1);" &
-             "insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Disciplina) values (7, 300), (8, 301); insert into M_OfertaCurricular values (1, 1, 7), (2, 1, 8);" &
+             "insert into P_Professor (PK_Professor, Nome) values (1, 'Ana'), (2, 'Rui'); insert into M_Turma (PK_Turma, AnoLectivo, FK_ProfessorDirectorTurma) values (1, 2024, 1);" &
+             "insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Disciplina) values (7, 300), (8, 301); insert into M_OfertaCurricular (PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular) values (1, 1, 7), (2, 1, 8);" &
              "insert into M_OfertaTurno (PK_OfertaTurno, FK_OfertaCurricular, Previstas1P, Previstas2P, Previstas3P) values (10, 1, 2, 2, 1), (20, 2, 4, 0, 0);" &
-             "insert into M_OfertaProfessor values (1, 10, 1), (2, 20, 2);" &
-             "insert into P_ProfessorSumario values (1, 1, 300, 10, 0, 0, 0, '2024-10-01 00:00:00', '09:00', '10:00'), (2, 1, 300, 10, 0, 0, 0, '2025-02-03 00:00:00', '09:00', '10:00')," &
+             "insert into M_OfertaProfessor (PK_OfertaProfessor, FK_OfertaTurno, FK_Professor) values (1, 10, 1), (2, 20, 2);" &
+             "insert into P_ProfessorSumario (PK_ProfessorSumario, FK_Turma, FK_Disciplina, FK_OfertaTurno, FK_ProfessorQueFoiSubstituido, FK_DisciplinaQueFoiSubstituida, FK_OfertaTurnoDiscSubstituida, DataSumario, HoraInicio, HoraTermo) values (1, 1, 300, 10, 0, 0, 0, '2024-10-01 00:00:00', '09:00', '10:00'), (2, 1, 300, 10, 0, 0, 0, '2025-02-03 00:00:00', '09:00', '10:00')," &
              "(3, 1, 300, 10, 0, 0, 0, '2025-01-02 00:00:00', '09:00', '10:00'), (4, 1, 301, 20, 0, 0, 0, '2024-10-02 00:00:00', '09:00', '10:00'), (5, 1, 301, 20, 0, 0, 0, '2025-05-02 00:00:00', '09:00', '10:00');" &
-             "insert into P_ProfessorPresenteSumario values (1, 1, 1), (2, 2, 1), (3, 3, 1), (4, 4, 2), (5, 5, 2);" &
-             "insert into P_ProfessorFalta values (1, 1, 'InovarAlunos', '2024-11-04 00:00:00'), (2, 1, 'Outra', '2024-11-05 00:00:00')")
+             "insert into P_ProfessorPresenteSumario (PK_ProfessorPresenteSumario, FK_ProfessorSumario, FK_Professor) values (1, 1, 1), (2, 2, 1), (3, 3, 1), (4, 4, 2), (5, 5, 2);" &
+             "insert into P_ProfessorFalta (PK_ProfessorFalta, FK_Professor, Aplicacao, Dia) values (1, 1, 'InovarAlunos', '2024-11-04 00:00:00'), (2, 1, 'Outra', '2024-11-05 00:00:00')")
         bd.Correr("RecalcularCumprimentoDasPrevistas", "Run")
         Return bd
     End Function
