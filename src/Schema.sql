@@ -26,3 +26,11 @@ CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricu
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
 CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
+
+CREATE TABLE Log (IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
+CREATE TABLE Numbers (Number INTEGER PRIMARY KEY);
+CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT, NumeroTurno INTEGER, GrupoApoio TEXT, FK_Professor INTEGER, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_ActividadeNaoLectiva INTEGER, FK_Sala INTEGER, FK_TipoDisciplina INTEGER, CreatedOn DATETIME);
+CREATE TABLE SisoDbIdentities (EntityName TEXT, CurrentId INTEGER);
+CREATE TABLE DadosEscolaStructure (Json TEXT);
+CREATE TABLE HistoricoVersoes (AppKey TEXT, Versao INTEGER, CreatedOn DATETIME);
+CREATE TABLE PAA_Licenca (LicencaValue TEXT, CreatedOn DATETIME);

@@ -51,3 +51,40 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Formatacao
+
+        <Extension>
+        Public Function FormatWith(texto As String, ParamArray args() As Object) As String
+            Return String.Format(texto, args)
+        End Function
+
+        ''' <summary>
+        ''' The date as yyyy-MM-dd text, which CDate reads back.
+        ''' </summary>
+        <Extension>
+        Public Function To_yyyymmdd_ZeroPadded(data As Date) As String
+            Return data.ToString("yyyy-MM-dd")
+        End Function
+
+        ''' <summary>
+        ''' The table as an HTML table with that border: a header row of column names, then one row per data row.
+        ''' </summary>
+        <Extension>
+        Public Function ToHTML(dt As DataTable, border As Integer) As String
+            Dim html As New Text.StringBuilder("<table border=""" & border & """><tr>")
+            For Each c As DataColumn In dt.Columns
+                html.Append("<th>" & Net.WebUtility.HtmlEncode(c.ColumnName) & "</th>")
+            Next
+            html.Append("</tr>")
+            For Each r As DataRow In dt.Rows
+                html.Append("<tr>" & String.Concat(r.ItemArray.Select(Function(v) "<td>" & Net.WebUtility.HtmlEncode(Convert.ToString(v)) & "</td>")) & "</tr>")
+            Next
+            Return html.Append("</table>").ToString()
+        End Function
+
+    End Module
+
+End Namespace

@@ -35,6 +35,17 @@ Namespace SqlServer
             sql = Regex.Replace(sql, "\b\w+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bdbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "'(\d{4})(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01])'", "'$1-$2-$3 00:00:00'")
+            sql = Regex.Replace(sql, "\bconvert\s*\(\s*\w+\s*(\(\s*\d+\s*\))?\s*,\s*([^,()]+?)\s*(,\s*\d+\s*)?\)", "cast($2 as text)", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "^\s*select\s+top\s*\(?\s*(\d+)\s*\)?\s(.*)$", "select $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' DELETE TOP (n) FROM t OUTPUT cols INTO target: the first n rows' cols go into target, then those rows leave t.
+            sql = Regex.Replace(sql, "^\s*delete\s+top\s*\(\s*(\d+)\s*\)\s*from\s+(\w+)\s+output\s+(.+?)\s+into\s+(\w+)\s*$",
+                                Function(m) String.Format("insert into {3} select {2} from {1} where rowid in (select rowid from {1} order by rowid limit {0}); delete from {1} where rowid in (select rowid from {1} order by rowid limit {0})",
+                                                          m.Groups(1).Value, m.Groups(2).Value, Regex.Replace(m.Groups(3).Value, "\bdeleted\.", "", RegexOptions.IgnoreCase), m.Groups(4).Value), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            sql = Regex.Replace(sql, "^\s*delete\s+(?!from\b)(\w+)\s+where\b", "delete from $1 where", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "^\s*select\s+(.+?)\s+into\s+(\w+)\s+from\b", "create table $2 as select $1 from", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            sql = Regex.Replace(sql, "\b(\d+)(and|or)\b", "$1 $2", RegexOptions.IgnoreCase)
+            ' update T set … from A join … join T alias on c where w: T is the target, so it leaves the joins.
+            sql = Regex.Replace(sql, "^\s*update\s+(\w+)\s+set\s+(.+?)\s+from\s+(.+?)\s+join\s+\1\s+(\w+)\s+on\s+(.+?)\s+where\s+(.+)$", "update $1 as $4 set $2 from $3 where ($5) and $6", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             Return sql
         End Function
 
@@ -56,9 +67,75 @@ Namespace SqlServer
         End Function
 
         Public Function Executar(conn As SqliteConnection, sql As String, parametros As IEnumerable(Of SqlClient.SqlParameter), Optional transacao As SqliteTransaction = Nothing) As Integer
+            If Regex.IsMatch(sql, "^\s*declare\s", RegexOptions.IgnoreCase) Then Return Lote(conn, sql, transacao)
             Using cmd = Comando(conn, sql, parametros, transacao)
                 Return cmd.ExecuteNonQuery()
             End Using
+        End Function
+
+        Private Class Passo
+            Public Tipo, Variavel As String
+            Public Comando As SqliteCommand
+        End Class
+
+        ''' <summary>
+        ''' A batch of declare @v, select @v = …, set @v (+)= …, while (cond) begin … end and other statements,
+        ''' run statement by statement with the variables bound as parameters; each statement is prepared once.
+        ''' </summary>
+        Private Function Lote(conn As SqliteConnection, sql As String, transacao As SqliteTransaction) As Integer
+            If transacao Is Nothing Then
+                Using tr = conn.BeginTransaction()
+                    Dim total = Lote(conn, sql, tr)
+                    tr.Commit()
+                    Return total
+                End Using
+            End If
+            Dim variaveis As New Dictionary(Of String, Object)(StringComparer.OrdinalIgnoreCase)
+            Dim passos As New List(Of Passo)
+            For Each texto In sql.Split(";"c)
+                Dim m = Regex.Match(texto, "^\s*while\s*\((.*)\)\s*begin\b(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                If m.Success Then
+                    passos.Add(New Passo With {.Tipo = "while", .Comando = Comando(conn, "select " & m.Groups(1).Value, Nothing, transacao)})
+                    texto = m.Groups(2).Value
+                End If
+                Dim d = Regex.Match(texto, "^\s*declare\s+(@\w+)", RegexOptions.IgnoreCase)
+                Dim a = Regex.Match(texto, "^\s*(?:select|set)\s+(@\w+)\s*(\+?)=(.*)$", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+                If d.Success Then
+                    variaveis(d.Groups(1).Value) = DBNull.Value
+                ElseIf Regex.IsMatch(texto, "^\s*end\s*$", RegexOptions.IgnoreCase) Then
+                    passos.Add(New Passo With {.Tipo = "end"})
+                ElseIf a.Success Then
+                    passos.Add(New Passo With {.Variavel = a.Groups(1).Value, .Comando = Comando(conn, "select " & If(a.Groups(2).Value = "+", a.Groups(1).Value & " + ", "") & a.Groups(3).Value, Nothing, transacao)})
+                ElseIf texto.Trim() <> "" Then
+                    passos.Add(New Passo With {.Comando = Comando(conn, texto, Nothing, transacao)})
+                End If
+            Next
+            For Each p In passos.Where(Function(x) x.Comando IsNot Nothing)
+                For Each v In Regex.Matches(p.Comando.CommandText, "@\w+").Cast(Of Match)().Select(Function(x) x.Value).Distinct()
+                    p.Comando.Parameters.Add(New SqliteParameter(v))
+                Next
+            Next
+            Dim i = 0, n = 0
+            While i < passos.Count
+                Dim p = passos(i)
+                If p.Comando IsNot Nothing Then
+                    For Each parametro As SqliteParameter In p.Comando.Parameters
+                        parametro.Value = variaveis(parametro.ParameterName)
+                    Next
+                End If
+                If p.Tipo = "while" AndAlso Not Equals(p.Comando.ExecuteScalar(), 1L) Then
+                    i = passos.FindIndex(i, Function(x) x.Tipo = "end")
+                ElseIf p.Tipo = "end" Then
+                    i = passos.FindLastIndex(i, Function(x) x.Tipo = "while") - 1
+                ElseIf p.Variavel IsNot Nothing Then
+                    variaveis(p.Variavel) = If(p.Comando.ExecuteScalar(), variaveis(p.Variavel))
+                ElseIf p.Tipo Is Nothing Then
+                    n += p.Comando.ExecuteNonQuery()
+                End If
+                i += 1
+            End While
+            passos.ForEach(Sub(x) x.Comando?.Dispose())
+            Return n
         End Function
 
         Private Function Comando(conn As SqliteConnection, sql As String, parametros As IEnumerable(Of SqlClient.SqlParameter), transacao As SqliteTransaction) As SqliteCommand
