@@ -43,3 +43,9 @@ CREATE TABLE C_AnoLectivoTempoLectivo (PK_AnoLectivoTempoLectivo INTEGER PRIMARY
 CREATE TABLE M_MatriculaFalta (PK_MatriculaFalta INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE P_SumariosNaoIntegrados (PK_SumarioNaoIntegrado INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE M_TempoLectivoTurma (PK_TempoLectivoTurma INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE Log (IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
+CREATE TABLE Numbers (Number INTEGER PRIMARY KEY);
+CREATE TABLE SisoDbIdentities (EntityName TEXT, CurrentId INTEGER);
+CREATE TABLE DadosEscolaStructure (Json TEXT);
+CREATE TABLE HistoricoVersoes (AppKey TEXT, Versao INTEGER, CreatedOn DATETIME);
+CREATE TABLE PAA_Licenca (LicencaValue TEXT, CreatedOn DATETIME);
