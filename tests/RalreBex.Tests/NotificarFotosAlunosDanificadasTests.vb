@@ -5,7 +5,7 @@ Public Class NotificarFotosAlunosDanificadasTests
     <Fact>
     Public Sub MailsStudentsWithNullEmptyOrZeroPhoto()
         Dim bd As New Bd()
-        bd.X("insert into I_IdentAluno values (1, 101, 'Ana'), (2, 102, 'Rui'), (3, 103, 'Eva'), (4, 104, 'Luis');" &
+        bd.X("insert into I_IdentAluno (PK_IdentAluno, NumeroProcesso, Nome) values (1, 101, 'Ana'), (2, 102, 'Rui'), (3, 103, 'Eva'), (4, 104, 'Luis');" &
              "insert into Imagem values (1, 1, null), (2, 2, X''), (3, 3, X'000000'), (4, 4, " & Foto(30, 40, ImageFormat.Jpeg) & ")")
         bd.Correr("NotificarFotosAlunosDanificadas", "Run")
         Dim mail = Assert.Single(Bd.Mails())
