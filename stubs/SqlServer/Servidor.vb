@@ -32,7 +32,7 @@ Namespace SqlServer
 
         Public Function Traduzir(sql As String) As String
             sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "\b\w+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "\b[\w-]+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bdbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "'(\d{4})(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01])'", "'$1-$2-$3 00:00:00'")
             sql = Regex.Replace(sql, "\bconvert\s*\(\s*\w+\s*(\(\s*\d+\s*\))?\s*,\s*([^,()]+?)\s*(,\s*\d+\s*)?\)", "cast($2 as text)", RegexOptions.IgnoreCase)
