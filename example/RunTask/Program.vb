@@ -19,7 +19,7 @@ Public Module Program
         Next
         Preparar(ligacoes)
         Dim resultado = Correr(ligacoes, args(0), If(args.Length > 1, args(1), "Run"), args.Skip(2).ToArray())
-        If resultado IsNot Nothing Then Console.WriteLine(resultado.ToJson())
+        If resultado IsNot Nothing Then Console.WriteLine(StringExtensions.ToJson(resultado))
         Return 0
     End Function
 
@@ -29,8 +29,11 @@ Public Module Program
     Public Sub Preparar(ligacoes As Dictionary(Of BdItem, String))
         For Each par In ligacoes
             SQL.SetConnectionString(par.Key, par.Value)
-            Dim provider = GetType(SubsonicProviderHelpers).GetProperty(par.Key.ToString())
-            If provider IsNot Nothing Then DirectCast(provider.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(par.Value)
+        Next
+        ' A BdItem's name may be any of its aliases, so each provider is found by its own name.
+        For Each propriedade In GetType(SubsonicProviderHelpers).GetProperties()
+            Dim bd = DirectCast([Enum].Parse(GetType(BdItem), propriedade.Name), BdItem)
+            If ligacoes.ContainsKey(bd) Then DirectCast(propriedade.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(ligacoes(bd))
         Next
     End Sub
 

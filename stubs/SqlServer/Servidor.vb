@@ -34,6 +34,7 @@ Namespace SqlServer
             sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\b\w+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bdbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
+            sql = Regex.Replace(sql, "^\s*select\s+(.*?)\s+into\s+(\w+)\s+from\b", "create table $2 as select $1 from", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "'(\d{4})(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01])'", "'$1-$2-$3 00:00:00'")
             Return sql
         End Function
