@@ -11,7 +11,7 @@ Public Class Bd
     Public Shared ReadOnly PastaMail As String = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, "mail")
 
     Public Sub New()
-        Ficheiro = IO.Path.Combine(IO.Path.GetTempPath(), "ralrebex-" & Guid.NewGuid().ToString("N") & ".db")
+        Ficheiro = IO.Path.Combine(IO.Path.GetTempPath(), "ralrebex_" & Guid.NewGuid().ToString("N") & ".db")
         For Each bd As BdItem In [Enum].GetValues(GetType(BdItem))
             Ligacoes(bd) = "Data Source=" & Ficheiro
         Next
