@@ -25,50 +25,33 @@ Namespace GalmelioDal.DALENSINOBASICO
     End Class
 End Namespace
 
+' The other databases' DB classes: the tasks only import their namespaces.
 Namespace GalmelioDal.DALPESSOAL
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.Pessoal, columns)
-        End Function
     End Class
 End Namespace
 
 Namespace GalmelioDal.DALMISI
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.Misi, columns)
-        End Function
     End Class
 End Namespace
 
 Namespace GalmelioDal.DALSASE
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.Sase, columns)
-        End Function
     End Class
 End Namespace
 
 Namespace GalmelioDal.DALPROFISSIONAL
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.Profissional, columns)
-        End Function
     End Class
 End Namespace
 
 Namespace GalmelioDal.DALRECORRENTE
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.Recorrente, columns)
-        End Function
     End Class
 End Namespace
 
 Namespace GalmelioDal.DALFORMACAOMODULAR
     Public Class DB
-        Public Shared Function [Select](ParamArray columns() As String) As SubSonic.SqlQuery
-            Return New SubSonic.SqlQuery(SubsonicProviderHelpers.FModulares, columns)
-        End Function
     End Class
 End Namespace

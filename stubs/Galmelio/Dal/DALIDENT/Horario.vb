@@ -38,6 +38,10 @@ Namespace GalmelioDal.DALIDENT
             LoadByKey(keyID)
         End Sub
 
+        Public Sub New(columnName As String, columnValue As Object)
+            LoadByParam(columnName, columnValue)
+        End Sub
+
         Public ReadOnly Property Dia As Date
             Get
                 Return GetColumnValue(Of Date)(Columns.Dia)
