@@ -3,25 +3,34 @@
 CREATE TABLE D_Log (PK_Log INTEGER PRIMARY KEY, IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT);
 CREATE TABLE D_Configuracao (Smtp TEXT);
 
-CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER);
+CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER, Nome TEXT, OutroDocIdent TEXT);
 CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER);
-CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER);
-CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT);
+CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER, Despacho INTEGER, MediaDeAcesso REAL);
+CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT, NotaFinal TEXT);
+CREATE TABLE D_Habilitacoes1Ciclo (PK_Habilitacoes1Ciclo INTEGER PRIMARY KEY, FK_Aluno INTEGER);
+CREATE TABLE D_Habilitacoes1CicloNotas (PK_Habilitacoes1CicloNotas INTEGER PRIMARY KEY, FK_Habilitacoes1Ciclo INTEGER, FK_Disciplina INTEGER, NomeDisciplina TEXT, AnoLect1Ano INTEGER, AnoLect2Ano INTEGER, AnoLect3Ano INTEGER, AnoLect4Ano INTEGER, Nota4Ano TEXT);
+CREATE TABLE D_Habilitacoes2Ciclo (PK_Habilitacoes2Ciclo INTEGER PRIMARY KEY, FK_Aluno INTEGER);
+CREATE TABLE D_Habilitacoes2CicloNotas (PK_Habilitacoes2CicloNotas INTEGER PRIMARY KEY, FK_Habilitacoes2Ciclo INTEGER, FK_Disciplina INTEGER, NomeDisciplina TEXT, AnoLect5Ano INTEGER, Nota5Ano TEXT, AnoLect6Ano INTEGER, Nota6Ano TEXT);
+CREATE TABLE D_Habilitacoes3Ciclo (PK_Habilitacoes3Ciclo INTEGER PRIMARY KEY, FK_Aluno INTEGER);
+CREATE TABLE D_Habilitacoes3CicloNotas (PK_Habilitacoes3CicloNotas INTEGER PRIMARY KEY, FK_Habilitacoes3Ciclo INTEGER, FK_Disciplina INTEGER, NomeDisciplina TEXT, AnoLect7Ano INTEGER, Nota7Ano TEXT, AnoLect8Ano INTEGER, Nota8Ano TEXT, AnoLect9Ano INTEGER, Nota9Ano TEXT);
 
-CREATE TABLE C_Curso (PK_Curso INTEGER PRIMARY KEY, NomeExtenso TEXT, Codigo_Interno INTEGER, CursoOficial INTEGER, FK_NivelEnsino INTEGER);
+CREATE TABLE C_Curso (PK_Curso INTEGER PRIMARY KEY, NomeExtenso TEXT, Codigo_Interno INTEGER, CursoOficial INTEGER, FK_NivelEnsino INTEGER, DecretoLei TEXT);
 CREATE TABLE C_Disciplina (PK_Disciplina INTEGER PRIMARY KEY, Nome TEXT);
-CREATE TABLE C_MatrizCurricular (PK_MatrizCurricular INTEGER PRIMARY KEY, FK_Curso INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER);
+CREATE TABLE C_MatrizCurricular (PK_MatrizCurricular INTEGER PRIMARY KEY, FK_Curso INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, MostraDisciplinaNaPauta INTEGER, DisciplinaActiva INTEGER);
+CREATE TABLE C_DistribuicaoCurricular (PK_DistribuicaoCurricular INTEGER PRIMARY KEY, FK_MatrizCurricular INTEGER, FK_Ano INTEGER, FK_TipoAvaliacao INTEGER);
 CREATE TABLE C_CorrespondenciaTipoDisciplinasSecundario (PK_CorrespondenciaTipoDisciplinasSecundario INTEGER PRIMARY KEY, Fk_MatrizCurricular INTEGER, Fk_TipoDisciplina INTEGER);
 CREATE TABLE C_ParametroSecundario (PK_ParametroSecundario INTEGER PRIMARY KEY);
-CREATE TABLE C_ParametroCurriculoDisciplina (PK_ParametroCurriculoDisciplina INTEGER PRIMARY KEY, FK_MatrizCurricular INTEGER);
+CREATE TABLE C_ParametroCurriculoDisciplina (PK_ParametroCurriculoDisciplina INTEGER PRIMARY KEY, FK_MatrizCurricular INTEGER, AnoLectivoParametro INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE C_ParametroAvaliacao (PK_ParametroAvaliacao INTEGER PRIMARY KEY, FK_Curso INTEGER);
 CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 
-CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER);
-CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME);
-CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER);
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Designacao TEXT, CreatedBy TEXT);
+CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME, FK_Nivel INTEGER);
+CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
+CREATE TABLE D_DisciplinaTurmaMISI (PK_DisciplinaTurmaMISI INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
+CREATE TABLE D_ExpRegularMISILOG (PK_ExpRegularMISILOG INTEGER PRIMARY KEY, Momento INTEGER, AnoLectivo INTEGER, FicheiroXML BLOB, CreatedOn DATETIME);
 CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);

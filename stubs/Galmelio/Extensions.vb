@@ -51,3 +51,75 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+' Issue 6: grades, qualifications and courses.
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Textos
+
+        <Extension>
+        Public Function FormatWith(formato As String, ParamArray args() As Object) As String
+            Return String.Format(formato, args)
+        End Function
+
+        ''' <summary>
+        ''' The text with each quote doubled, to go between quotes in SQL.
+        ''' </summary>
+        <Extension>
+        Public Function EscapeToSql(texto As String) As String
+            Return texto.Replace("'", "''")
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Data
+
+    Public Module DataTablesIssue6
+
+        <Extension>
+        Public Function ColumnNames(dt As DataTable) As List(Of String)
+            Return dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
+        End Function
+
+        ''' <summary>
+        ''' The distinct non-null values of the first column, converted to T, in the order they first appear.
+        ''' </summary>
+        <Extension>
+        Public Function Distinct(Of T)(dt As DataTable) As List(Of T)
+            Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).Select(Function(r) CType(Conversions.ChangeType(r(0), GetType(T)), T)).Distinct().ToList()
+        End Function
+
+        ''' <summary>
+        ''' One entry per row: the key column's value to the value column's value.
+        ''' </summary>
+        <Extension>
+        Public Function ToDictionary(Of TChave, TValor)(dt As DataTable, colunaChave As String, colunaValor As String) As Dictionary(Of TChave, TValor)
+            Dim dicionario As New Dictionary(Of TChave, TValor)
+            For Each r As DataRow In dt.Rows
+                dicionario(CType(Conversions.ChangeType(r(colunaChave), GetType(TChave)), TChave)) = CType(Conversions.ChangeType(r(colunaValor), GetType(TValor)), TValor)
+            Next
+            Return dicionario
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Collections
+
+    Public Module Dictionaries
+
+        ''' <summary>
+        ''' The key's value, or the default when the key is missing.
+        ''' </summary>
+        <Extension>
+        Public Function [Try](Of TChave, TValor)(dicionario As IDictionary(Of TChave, TValor), chave As TChave, valorPorDefeito As TValor) As TValor
+            Dim valor As TValor
+            Return If(dicionario.TryGetValue(chave, valor), valor, valorPorDefeito)
+        End Function
+
+    End Module
+
+End Namespace

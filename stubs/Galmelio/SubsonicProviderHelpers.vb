@@ -15,3 +15,16 @@ Namespace GalmelioDal.SubSonicHelper.Provider
     End Class
 
 End Namespace
+
+' Stand-in for the framework's connection strings of the SubSonic providers.
+Namespace GalmelioDal.SubSonicHelper.ConnString
+
+    Public Class SubsonicProviderHelpers
+        Public Shared ReadOnly Property Ident As String
+            Get
+                Return Provider.SubsonicProviderHelpers.Ident.DefaultConnectionString
+            End Get
+        End Property
+    End Class
+
+End Namespace

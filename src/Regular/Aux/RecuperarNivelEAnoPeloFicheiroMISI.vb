@@ -74,7 +74,7 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         Dim retorno As New List(Of Aluno)
         Dim utilServ As New UtilService
         Dim ns As XNamespace = ""
-        For Each x In xml.Descendants(ns + "InformacaoAlunos").Elements(ns + "Alunos").Elements(ns + "Aluno")
+        For Each x As XElement In xml.Descendants(ns + "InformacaoAlunos").Elements(ns + "Alunos").Elements(ns + "Aluno")
             Dim nome As String = utilServ.CString(x.Elements(ns + "Identificacao").Elements(ns + "Nome").Value)
             Dim bi As String = utilServ.CString(x.Elements(ns + "Identificacao").Elements(ns + "BI").Value)
             Dim informacaoEscolar = x.Elements(ns + "InformacaoEscolar").Elements(ns + "EnsinoMatricula")
