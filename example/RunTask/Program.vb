@@ -23,12 +23,13 @@ Public Module Program
     End Function
 
     ''' <summary>
-    ''' Points the SQL helper and the SubSonic provider of each database at its connection string.
+    ''' Points the SQL helper and the SubSonic provider of each database at its connection string
+    ''' (found by the provider's name: a BdItem with aliases may print under another of its names).
     ''' </summary>
     Public Sub Preparar(ligacoes As Dictionary(Of BdItem, String))
         For Each par In ligacoes
             SQL.SetConnectionString(par.Key, par.Value)
-            Dim provider = GetType(SubsonicProviderHelpers).GetProperty(par.Key.ToString())
+            Dim provider = GetType(SubsonicProviderHelpers).GetProperties().FirstOrDefault(Function(p) [Enum].Parse(GetType(BdItem), p.Name).Equals(par.Key))
             If provider IsNot Nothing Then DirectCast(provider.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(par.Value)
         Next
     End Sub

@@ -39,7 +39,7 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         Dim xmlDoUltimoFicheiro As Byte() = Me.ListarUltimoFicheiroMISIMomento0
         If xmlDoUltimoFicheiro Is Nothing Then Return
         ' A new GUID folder per run keeps extracted files from mixing with those of another run.
-        Dim tempFolder As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Guid.NewGuid.ToString & "\"
+        Dim tempFolder As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, Guid.NewGuid.ToString)
         If Not IO.Directory.Exists(tempFolder) Then IO.Directory.CreateDirectory(tempFolder)
         Using myStream As New MemoryStream(xmlDoUltimoFicheiro)
             Using zip As ZipFile = ZipFile.Read(myStream)

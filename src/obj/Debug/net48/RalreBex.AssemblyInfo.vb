@@ -15,7 +15,7 @@ Imports System.Reflection
 <Assembly: System.Reflection.AssemblyCompanyAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyConfigurationAttribute("Debug"),  _
  Assembly: System.Reflection.AssemblyFileVersionAttribute("1.0.0.0"),  _
- Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+c57168f6b96f619fdca385a581dd290ff5beb2f5"),  _
+ Assembly: System.Reflection.AssemblyInformationalVersionAttribute("1.0.0+1d3082078138bffd021ef33141e873c7c8dd6315"),  _
  Assembly: System.Reflection.AssemblyProductAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyTitleAttribute("RalreBex"),  _
  Assembly: System.Reflection.AssemblyVersionAttribute("1.0.0.0")> 
