@@ -18,8 +18,8 @@ Public Class NotificaDL55Tests
     <Fact>
     Public Sub MailsOnlyWrongMatrices()
         Dim bd As New Bd()
-        bd.X("insert into C_Curso values (1, 'Ciências e Tecnologias', 635, 1, 3); insert into C_Disciplina values (300, 'Matemática'), (202, 'Biologia');" &
-             "insert into C_MatrizCurricular values (10, 1, 300, 0), (11, 1, 202, 0); insert into C_CorrespondenciaTipoDisciplinasSecundario values (1, 10, 3), (2, 11, 3)")
+        bd.X("insert into C_Curso (PK_Curso, NomeExtenso, Codigo_Interno, CursoOficial, FK_NivelEnsino) values (1, 'Ciências e Tecnologias', 635, 1, 3); insert into C_Disciplina values (300, 'Matemática'), (202, 'Biologia');" &
+             "insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Curso, FK_Disciplina, FK_GrupoOpcaoDisciplinar) values (10, 1, 300, 0), (11, 1, 202, 0); insert into C_CorrespondenciaTipoDisciplinasSecundario values (1, 10, 3), (2, 11, 3)")
         bd.Correr("NotificaDL55", "Run")
         Dim mail = Assert.Single(Bd.Mails())
         Assert.Contains("Subject: DL55 info", mail)
@@ -34,7 +34,7 @@ Public Class CopiaNotasClassificacaoInternaParaTerceiroPeriodoSecundarioTests
     <Fact>
     Public Sub WrongPasswordReturnsFalseAndChangesNothing()
         Dim bd As New Bd()
-        bd.X("insert into M_Turma values (1, 2020, 14); insert into M_Matricula (PK_Matricula, FK_Turma) values (1, 1); insert into M_LinhaMatricula values (1, 1, 1);" &
+        bd.X("insert into M_Turma (PK_Turma, AnoLectivo, FK_Ano) values (1, 2020, 14); insert into M_Matricula (PK_Matricula, FK_Turma) values (1, 1); insert into M_LinhaMatricula values (1, 1, 1);" &
              "insert into M_LinhaMatriculaNotas (PK_LinhaMatriculaNota, FK_LinhaMatricula, Nota3P) values (1, 1, '12'); insert into M_LinhaMatriculaNotasSecundario values (1, 1, '15')")
         Assert.False(bd.Correr("CopiaNotasClassificacaoInternaParaTerceiroPeriodoSecundario", "Run", 2020, "errada"))
         Assert.Equal("12", bd.Valor("select Nota3P from M_LinhaMatriculaNotas"))
@@ -49,7 +49,7 @@ Public Class MigraParametrosTests
         Dim bd As New Bd()
         bd.X("insert into C_ParametroSecundario values (1); insert into D_NomeAnoEscolar values (1, 1), (4, 1), (5, 2);" &
              "insert into C_Curso (PK_Curso, FK_NivelEnsino) values (10, 1), (20, 2); insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Curso) values (100, 10);" &
-             "insert into C_ParametroCurriculoDisciplina values (1000, 100); insert into C_ParametroAvaliacao values (8, 20);" &
+             "insert into C_ParametroCurriculoDisciplina (PK_ParametroCurriculoDisciplina, FK_MatrizCurricular) values (1000, 100); insert into C_ParametroAvaliacao values (8, 20);" &
              "insert into C_ParametroSecundarioAnoEscolar values (99, 99, 0)")
         bd.Correr("MigraParametros", "Run")
         Assert.Equal("1-14 1-15 1-16", String.Join(" ", bd.Q("select FK_Parametro || '-' || FK_AnoEscolar from C_ParametroSecundarioAnoEscolar order by 1").Rows.Cast(Of DataRow).Select(Function(r) r(0))))
@@ -81,12 +81,12 @@ Public Class NotificaMatriculasErradasGestaoTurmaSecundarioTests
     <Fact>
     Public Sub MailsEmptyGradesOfEachYearOnce()
         Dim bd As New Bd()
-        bd.X("insert into M_Turma values (2, 2020, 15), (3, 2020, 16), (4, 2019, 15); insert into M_Matricula (PK_Matricula, FK_Turma, FK_Aluno) values (10, 2, 1), (20, 3, 2), (30, 4, 3);" &
-             "insert into M_OfertaCurricular values (10, 2, 300), (20, 3, 400), (30, 4, 300); insert into M_OfertaTurno values (10, 10, 1), (20, 20, 1), (30, 30, 1);" &
-             "insert into M_LinhaMatricula values (10, 10, 10), (20, 20, 20), (30, 30, 30); insert into C_MatrizCurricular values (300, 10, 50, 0), (400, 10, 60, 0);" &
-             "insert into C_CorrespondenciaTipoDisciplinasSecundario values (10, 300, 1), (20, 400, 3); insert into D_HabilitacoesSecundario values (1, 1, 1), (2, 2, 1), (3, 3, 1);" &
-             "insert into D_HabilitacoesSecundarioNotas values (1, 1, 50, 0, 1, '', null), (2, 2, 60, 0, 3, '14', null), (3, 3, 50, 0, 1, null, null);" &
-             "insert into I_IdentAluno values (1, 1001), (2, 2002), (3, 3003)")
+        bd.X("insert into M_Turma (PK_Turma, AnoLectivo, FK_Ano) values (2, 2020, 15), (3, 2020, 16), (4, 2019, 15); insert into M_Matricula (PK_Matricula, FK_Turma, FK_Aluno) values (10, 2, 1), (20, 3, 2), (30, 4, 3);" &
+             "insert into M_OfertaCurricular (PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular) values (10, 2, 300), (20, 3, 400), (30, 4, 300); insert into M_OfertaTurno values (10, 10, 1), (20, 20, 1), (30, 30, 1);" &
+             "insert into M_LinhaMatricula values (10, 10, 10), (20, 20, 20), (30, 30, 30); insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Curso, FK_Disciplina, FK_GrupoOpcaoDisciplinar) values (300, 10, 50, 0), (400, 10, 60, 0);" &
+             "insert into C_CorrespondenciaTipoDisciplinasSecundario values (10, 300, 1), (20, 400, 3); insert into D_HabilitacoesSecundario (PK_HabilitacoesSecundario, FK_Aluno, Activo) values (1, 1, 1), (2, 2, 1), (3, 3, 1);" &
+             "insert into D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas, FK_HabilitacoesSecundario, FK_Disciplina, FK_GrupoOpcaoDisciplinar, FK_TipoDisciplina, Nota10Ano, Nota11Ano) values (1, 1, 50, 0, 1, '', null), (2, 2, 60, 0, 3, '14', null), (3, 3, 50, 0, 1, null, null);" &
+             "insert into I_IdentAluno (PK_IdentAluno, NumeroProcesso) values (1, 1001), (2, 2002), (3, 3003)")
         bd.Correr("NotificaMatriculasErradasGestaoTurmaSecundario", "Run")
         bd.Correr("NotificaMatriculasErradasGestaoTurmaSecundario", "Run")
         Dim mail = Assert.Single(Bd.Mails())

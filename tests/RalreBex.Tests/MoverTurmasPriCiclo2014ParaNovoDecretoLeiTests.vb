@@ -4,7 +4,7 @@ Public Class MoverTurmasPriCiclo2014ParaNovoDecretoLeiTests
         Dim bd As New Bd()
         bd.X($"insert into D_Escola (PK_Escola, FK_Dre) values (1, {dre});" &
              "insert into C_Curso (PK_Curso, NomeExtenso, Codigo_Interno) values (1, '1º Ciclo', 100);" &
-             "insert into C_MatrizCurricular values (10, 1, 1, 0, 1, 1), (11, 1, 2, 0, 0, 1); insert into C_DistribuicaoCurricular values (100, 10, 5, 2);" &
+             "insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Curso, FK_Disciplina, FK_GrupoOpcaoDisciplinar) values (10, 1, 1, 0), (11, 1, 2, 0); insert into C_DistribuicaoCurricular (PK_DistribuicaoCurricular, FK_MatrizCurricular, FK_Ano) values (100, 10, 5);" &
              "insert into M_Turma (PK_Turma, AnoLectivo, FK_Ano) values (1, 2014, 5), (2, 2014, 6), (3, 2013, 5);" &
              "insert into M_OfertaCurricular (PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular) values (1, 1, 10), (2, 1, 11), (3, 2, 10), (4, 3, 10);" &
              "insert into D_DisciplinaTurmaMISI (FK_Turma, FK_MatrizCurricular) values (2, 10);" &

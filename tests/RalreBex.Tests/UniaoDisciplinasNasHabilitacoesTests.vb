@@ -3,7 +3,7 @@ Public Class UniaoDisciplinasNasHabilitacoesTests
     <Fact>
     Public Sub MergesHolderOfBothSubjectsAndMovesEnrolledHolderOfTheFirst()
         Dim bd As New Bd()
-        bd.X("insert into D_Habilitacoes3Ciclo values (1, 100), (2, 200);" &
+        bd.X("insert into D_Habilitacoes3Ciclo (PK_Habilitacoes3Ciclo, FK_Aluno) values (1, 100), (2, 200);" &
              "insert into D_Habilitacoes3CicloNotas (PK_Habilitacoes3CicloNotas, FK_Habilitacoes3Ciclo, FK_Disciplina, Nota7Ano, Nota8Ano, Nota9Ano) values (10, 1, 220, '3', '4', '5'), (11, 1, 71, '', null, '2'), (20, 2, 220, '4', null, null);" &
              "insert into M_Turma (PK_Turma, AnoLectivo) values (1, 2012); insert into M_Matricula (FK_Turma, FK_Aluno, FK_Nivel) values (1, 200, 12)")
         bd.Correr("UneTICATICNasHabilitacoes1e2e3Ciclos", "Run")
