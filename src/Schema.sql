@@ -4,6 +4,8 @@ CREATE TABLE D_Log (PK_Log INTEGER PRIMARY KEY, IP TEXT, Tipo TEXT, Descricao TE
 CREATE TABLE D_Configuracao (Smtp TEXT);
 
 CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER, Nome TEXT, OutroDocIdent TEXT);
+CREATE TABLE I_AnoLectivo (PK_AnoLectivo INTEGER PRIMARY KEY, Ano INTEGER, Activo INTEGER);
+CREATE TABLE D_NotificacaoSistema (PK_NotificacaoSistema INTEGER PRIMARY KEY, Titulo TEXT, Mensagem TEXT, Remetente TEXT, CreatedOn DATETIME);
 CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER);
 CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER, Despacho INTEGER, MediaDeAcesso REAL);
 CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT, NotaFinal TEXT);
@@ -32,6 +34,7 @@ CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Tur
 CREATE TABLE D_DisciplinaTurmaMISI (PK_DisciplinaTurmaMISI INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE D_ExpRegularMISILOG (PK_ExpRegularMISILOG INTEGER PRIMARY KEY, Momento INTEGER, AnoLectivo INTEGER, FicheiroXML BLOB, CreatedOn DATETIME);
 CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER);
+CREATE TABLE M_OfertaProfessor (PK_OfertaProfessor INTEGER PRIMARY KEY, FK_OfertaTurno INTEGER, FK_Professor INTEGER, Activo INTEGER);
 CREATE TABLE M_LinhaMatricula (PK_LinhaMatricula INTEGER PRIMARY KEY, FK_Matricula INTEGER, FK_OfertaTurno INTEGER);
 CREATE TABLE M_LinhaMatriculaNotas (PK_LinhaMatriculaNota INTEGER PRIMARY KEY, FK_LinhaMatricula INTEGER, Nota3P TEXT, Nota3PDescricao TEXT, Nota3PPositiva INTEGER);
 CREATE TABLE M_LinhaMatriculaNotasSecundario (PK_LinhaMatriculaNotasSecundario INTEGER PRIMARY KEY, Fk_LinhaMatriculaNotas INTEGER, NotaCF TEXT);
@@ -39,8 +42,20 @@ CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, 
 
 CREATE TABLE Log (IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
 CREATE TABLE Numbers (Number INTEGER PRIMARY KEY);
-CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT, NumeroTurno INTEGER, GrupoApoio TEXT, FK_Professor INTEGER, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_ActividadeNaoLectiva INTEGER, FK_Sala INTEGER, FK_TipoDisciplina INTEGER, CreatedOn DATETIME);
 CREATE TABLE SisoDbIdentities (EntityName TEXT, CurrentId INTEGER);
 CREATE TABLE DadosEscolaStructure (Json TEXT);
 CREATE TABLE HistoricoVersoes (AppKey TEXT, Versao INTEGER, CreatedOn DATETIME);
 CREATE TABLE PAA_Licenca (LicencaValue TEXT, CreatedOn DATETIME);
+CREATE TABLE AnosCriteriosAvaliacaoStructure (Id INTEGER PRIMARY KEY, Json TEXT);
+
+CREATE TABLE H_Horario (PK_Horario INTEGER PRIMARY KEY, Dia DATETIME, HoraInicio TEXT, HoraTermo TEXT, NumeroTurno INTEGER, GrupoApoio TEXT, FK_Professor INTEGER, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_ActividadeNaoLectiva INTEGER, FK_ProfessorActividadeNaoLectiva INTEGER, FK_Sala INTEGER, FK_TipoDisciplina INTEGER, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
+CREATE TABLE C_AnoLectivoGrelha (PK_AnoLectivoGrelha INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE C_AnoLectivoTempoLectivo (PK_AnoLectivoTempoLectivo INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE M_MatriculaFalta (PK_MatriculaFalta INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE P_ProfessorSumario (PK_ProfessorSumario INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE P_SumariosNaoIntegrados (PK_SumarioNaoIntegrado INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE M_TempoLectivoTurma (PK_TempoLectivoTurma INTEGER PRIMARY KEY, HoraInicio TEXT, HoraTermo TEXT);
+
+CREATE TABLE Imagem (PK_Imagem INTEGER PRIMARY KEY, FK_Aluno INTEGER, Imagem BLOB);
+CREATE TABLE Imagens_Pessoal (PK_ImagensPessoal INTEGER PRIMARY KEY, Imagem BLOB);
+CREATE TABLE LogotiposRelatoriosEnsinoBasico (PK_LogotipoRelatorioEnsinoBasico INTEGER PRIMARY KEY, LogotipoEscola BLOB, LogotipoMinisterio BLOB);

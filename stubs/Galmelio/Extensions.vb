@@ -54,12 +54,39 @@ End Namespace
 
 Namespace GalmelioMais.Core.Extensions
 
-    Public Module Formatacao
+    Public Module Datas
 
+        ''' <summary>
+        ''' The date and time as dd/MM/yyyy HH:mm:ss.
+        ''' </summary>
+        <Extension>
+        Public Function To_ddmmyyyyhhmmss(data As Date) As String
+            Return data.ToString("dd\/MM\/yyyy HH:mm:ss")
+        End Function
+
+    End Module
+
+    Public Module Strings
+
+        ''' <summary>
+        ''' String.Format with the text as the format.
+        ''' </summary>
         <Extension>
         Public Function FormatWith(texto As String, ParamArray args() As Object) As String
             Return String.Format(texto, args)
         End Function
+
+        ''' <summary>
+        ''' The text with each quote doubled, to go inside an SQL literal.
+        ''' </summary>
+        <Extension>
+        Public Function EscapeToSql(texto As String) As String
+            Return If(texto, "").Replace("'", "''")
+        End Function
+
+    End Module
+
+    Public Module Formatacao
 
         ''' <summary>
         ''' The date as yyyy-MM-dd text, which CDate reads back.
@@ -90,22 +117,6 @@ Namespace GalmelioMais.Core.Extensions
 End Namespace
 
 ' Issue 6: grades, qualifications and courses.
-Namespace GalmelioMais.Core.Extensions
-
-    Public Module Textos
-
-        ''' <summary>
-        ''' The text with each quote doubled, to go between quotes in SQL.
-        ''' </summary>
-        <Extension>
-        Public Function EscapeToSql(texto As String) As String
-            Return texto.Replace("'", "''")
-        End Function
-
-    End Module
-
-End Namespace
-
 Namespace GalmelioMais.Core.Extensions.Data
 
     Public Module DataTablesIssue6

@@ -1,4 +1,4 @@
-' Stand-in for the data-access layer's record of table C_MatrizCurricular (Basico database).
+' Stand-in for the data-access layer's curriculum matrix record (C_MatrizCurricular in the Basico database) and its list.
 Namespace GalmelioDal.DALENSINOBASICO
 
     Public Class MatrizCurricular

@@ -1,11 +1,11 @@
-' Stand-in for the data-access layer's record of table M_OfertaCurricular (Basico database).
+' Stand-in for the data-access layer's class offer record (M_OfertaCurricular in the Basico database).
 Namespace GalmelioDal.DALENSINOBASICO
 
     Public Class OfertaCurricular
         Inherits SubSonic.ActiveRecord(Of OfertaCurricular)
 
-        ' The first column named is the primary key.
-        Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("M_OfertaCurricular", SubSonicHelper.Provider.SubsonicProviderHelpers.Basico, Columns.Pk_OfertaCurricular, Columns.Fk_Turma, Columns.Fk_MatrizCurricular)
+        Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("M_OfertaCurricular", SubSonicHelper.Provider.SubsonicProviderHelpers.Basico,
+            Columns.Pk_OfertaCurricular, Columns.Fk_Turma, Columns.Fk_MatrizCurricular)
 
         Public Class Columns
             Public Const Pk_OfertaCurricular As String = "PK_OfertaCurricular"
@@ -13,8 +13,11 @@ Namespace GalmelioDal.DALENSINOBASICO
             Public Const Fk_MatrizCurricular As String = "FK_MatrizCurricular"
         End Class
 
-        Public Sub New()
-        End Sub
+        Public Shared ReadOnly Property Pk_OfertaCurricularColumn As SubSonic.TableSchema.TableColumn
+            Get
+                Return Schema.GetColumn(Columns.Pk_OfertaCurricular)
+            End Get
+        End Property
 
         Public Shared ReadOnly Property Fk_TurmaColumn As SubSonic.TableSchema.TableColumn
             Get
