@@ -3,6 +3,7 @@ Imports System.Configuration
 Imports GalmelioMais.Core
 Imports GalmelioMais.Core.Shared
 Imports GalmelioDal.SubSonicHelper.Provider
+Imports ServiceStack
 
 Public Module Program
 
@@ -18,19 +19,21 @@ Public Module Program
         Next
         Preparar(ligacoes)
         Dim resultado = Correr(ligacoes, args(0), If(args.Length > 1, args(1), "Run"), args.Skip(2).ToArray())
-        If resultado IsNot Nothing Then Console.WriteLine(ServiceStack.Text.JsonSerializer.SerializeToString(resultado, resultado.GetType()))
+        If resultado IsNot Nothing Then Console.WriteLine(StringExtensions.ToJson(resultado))
         Return 0
     End Function
 
     ''' <summary>
-    ''' Points the SQL helper and the SubSonic provider of each database at its connection string
-    ''' (found by the provider's name: a BdItem with aliases may print under another of its names).
+    ''' Points the SQL helper and the SubSonic provider of each database at its connection string.
     ''' </summary>
     Public Sub Preparar(ligacoes As Dictionary(Of BdItem, String))
         For Each par In ligacoes
             SQL.SetConnectionString(par.Key, par.Value)
-            Dim provider = GetType(SubsonicProviderHelpers).GetProperties().FirstOrDefault(Function(p) [Enum].Parse(GetType(BdItem), p.Name).Equals(par.Key))
-            If provider IsNot Nothing Then DirectCast(provider.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(par.Value)
+        Next
+        ' A BdItem's name may be any of its aliases, so each provider is found by its own name.
+        For Each propriedade In GetType(SubsonicProviderHelpers).GetProperties()
+            Dim bd = DirectCast([Enum].Parse(GetType(BdItem), propriedade.Name), BdItem)
+            If ligacoes.ContainsKey(bd) Then DirectCast(propriedade.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(ligacoes(bd))
         Next
     End Sub
 
