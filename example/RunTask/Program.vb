@@ -3,6 +3,7 @@ Imports System.Configuration
 Imports GalmelioMais.Core
 Imports GalmelioMais.Core.Shared
 Imports GalmelioDal.SubSonicHelper.Provider
+Imports ServiceStack
 
 Public Module Program
 

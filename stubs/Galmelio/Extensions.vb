@@ -52,7 +52,6 @@ Namespace GalmelioMais.Core.Extensions.Data
 
 End Namespace
 
-' Dashboards and data warehouse (RecalcularCumprimentoDasPrevistas, RecalcularGraficos, RecarregaDataWareHouse).
 Namespace GalmelioMais.Core.Extensions
 
     Public Module Dashboards
@@ -188,6 +187,39 @@ Namespace GalmelioMais.Core.Extensions
                 html.Append("<tr>" & String.Concat(r.ItemArray.Select(Function(v) "<td>" & Net.WebUtility.HtmlEncode(Convert.ToString(v)) & "</td>")) & "</tr>")
             Next
             Return html.Append("</table>").ToString()
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Data
+
+    Public Module DataTablesIssue6
+
+        <Extension>
+        Public Function ColumnNames(dt As DataTable) As List(Of String)
+            Return dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
+        End Function
+
+        ''' <summary>
+        ''' The distinct non-null values of the first column, converted to T, in the order they first appear.
+        ''' </summary>
+        <Extension>
+        Public Function Distinct(Of T)(dt As DataTable) As List(Of T)
+            Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).Select(Function(r) CType(Conversions.ChangeType(r(0), GetType(T)), T)).Distinct().ToList()
+        End Function
+
+        ''' <summary>
+        ''' One entry per row: the key column's value to the value column's value.
+        ''' </summary>
+        <Extension>
+        Public Function ToDictionary(Of TChave, TValor)(dt As DataTable, colunaChave As String, colunaValor As String) As Dictionary(Of TChave, TValor)
+            Dim dicionario As New Dictionary(Of TChave, TValor)
+            For Each r As DataRow In dt.Rows
+                dicionario(CType(Conversions.ChangeType(r(colunaChave), GetType(TChave)), TChave)) = CType(Conversions.ChangeType(r(colunaValor), GetType(TValor)), TValor)
+            Next
+            Return dicionario
         End Function
 
     End Module

@@ -2,7 +2,7 @@ Public Class CelulasNANoHorarioTests
 
     Private Shared Function BdComCelulas() As Bd
         Dim bd As New Bd()
-        bd.X("insert into M_Turma values (10, 2016, 7, 'A'), (11, 2016, 8, 'B'); insert into H_Horario (PK_Horario, Dia, FK_Turma, FK_Disciplina, FK_ActividadeNaoLectiva, GrupoApoio) values " &
+        bd.X("insert into M_Turma (PK_Turma, AnoLectivo, FK_Ano, Designacao) values (10, 2016, 7, 'A'), (11, 2016, 8, 'B'); insert into H_Horario (PK_Horario, Dia, FK_Turma, FK_Disciplina, FK_ActividadeNaoLectiva, GrupoApoio) values " &
              "(1, '2016-10-03 00:00:00', 10, 0, 0, ''), (2, '2016-10-03 00:00:00', 11, 5, 0, ''), (3, '2016-08-01 00:00:00', 11, 0, 0, ''), (4, '2016-10-03 00:00:00', 11, 0, 0, NULL)")
         Return bd
     End Function

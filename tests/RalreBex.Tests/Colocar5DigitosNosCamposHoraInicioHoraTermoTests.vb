@@ -3,7 +3,7 @@ Public Class Colocar5DigitosNosCamposHoraInicioHoraTermoTests
     <Fact>
     Public Sub PadsHoursAndLeavesBlankRows()
         Dim bd As New Bd()
-        bd.X("insert into C_AnoLectivoGrelha values (1, '9:00', ''), (2, '', ''); insert into M_TempoLectivoTurma values (3, ' 8:30', '13:45')")
+        bd.X("insert into C_AnoLectivoGrelha (PK_AnoLectivoGrelha, HoraInicio, HoraTermo) values (1, '9:00', ''), (2, '', ''); insert into M_TempoLectivoTurma (PK_TempoLectivoTurma, HoraInicio, HoraTermo) values (3, ' 8:30', '13:45')")
         bd.Correr("Colocar5DigitosNosCamposHoraInicioHoraTermo", "Run")
         Assert.Equal("09:00|", bd.Valor("select HoraInicio || '|' || HoraTermo from C_AnoLectivoGrelha where PK_AnoLectivoGrelha = 1"))
         Assert.Equal("|", bd.Valor("select HoraInicio || '|' || HoraTermo from C_AnoLectivoGrelha where PK_AnoLectivoGrelha = 2"))

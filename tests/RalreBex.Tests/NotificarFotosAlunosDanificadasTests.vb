@@ -6,7 +6,7 @@ Public Class NotificarFotosAlunosDanificadasTests
     Public Sub MailsStudentsWithNullEmptyOrZeroPhoto()
         Dim bd As New Bd()
         bd.X("insert into I_IdentAluno (PK_IdentAluno, NumeroProcesso, Nome) values (1, 101, 'Ana'), (2, 102, 'Rui'), (3, 103, 'Eva'), (4, 104, 'Luis');" &
-             "insert into Imagem values (1, 1, null), (2, 2, X''), (3, 3, X'000000'), (4, 4, " & Foto(30, 40, ImageFormat.Jpeg) & ")")
+             "insert into Imagem (PK_Imagem, FK_Aluno, Imagem) values (1, 1, null), (2, 2, X''), (3, 3, X'000000'), (4, 4, " & Foto(30, 40, ImageFormat.Jpeg) & ")")
         bd.Correr("NotificarFotosAlunosDanificadas", "Run")
         Dim mail = Assert.Single(Bd.Mails())
         Assert.Contains("101 Ana<br />102 Rui<br />103 Eva", mail)

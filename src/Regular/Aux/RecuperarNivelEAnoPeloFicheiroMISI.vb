@@ -39,7 +39,7 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         Dim xmlDoUltimoFicheiro As Byte() = Me.ListarUltimoFicheiroMISIMomento0
         If xmlDoUltimoFicheiro Is Nothing Then Return
         ' A new GUID folder per run keeps extracted files from mixing with those of another run.
-        Dim tempFolder As String = My.Computer.FileSystem.SpecialDirectories.Temp & "\" & Guid.NewGuid.ToString & "\"
+        Dim tempFolder As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, Guid.NewGuid.ToString)
         If Not IO.Directory.Exists(tempFolder) Then IO.Directory.CreateDirectory(tempFolder)
         Using myStream As New MemoryStream(xmlDoUltimoFicheiro)
             Using zip As ZipFile = ZipFile.Read(myStream)
@@ -74,7 +74,7 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         Dim retorno As New List(Of Aluno)
         Dim utilServ As New UtilService
         Dim ns As XNamespace = ""
-        For Each x In xml.Descendants(ns + "InformacaoAlunos").Elements(ns + "Alunos").Elements(ns + "Aluno")
+        For Each x As XElement In xml.Descendants(ns + "InformacaoAlunos").Elements(ns + "Alunos").Elements(ns + "Aluno")
             Dim nome As String = utilServ.CString(x.Elements(ns + "Identificacao").Elements(ns + "Nome").Value)
             Dim bi As String = utilServ.CString(x.Elements(ns + "Identificacao").Elements(ns + "BI").Value)
             Dim informacaoEscolar = x.Elements(ns + "InformacaoEscolar").Elements(ns + "EnsinoMatricula")
