@@ -51,3 +51,50 @@ Namespace GalmelioMais.Core.Extensions.Data
     End Module
 
 End Namespace
+
+' Issue 5: timetables and support absences.
+Namespace GalmelioMais.Core.Extensions
+
+    Public Module Textos
+
+        <Extension>
+        Public Function FormatWith(formato As String, ParamArray valores() As Object) As String
+            Return String.Format(formato, valores)
+        End Function
+
+    End Module
+
+    Public Module Datas
+
+        ''' <summary>
+        ''' The day as SQL Server reads it in any language: "yyyyMMdd".
+        ''' </summary>
+        <Extension>
+        Public Function ToSqlDate(dia As Date) As String
+            Return dia.ToString("yyyyMMdd")
+        End Function
+
+        <Extension>
+        Public Function To_ddmmyyyy_ZeroPadded(dia As Date) As String
+            Return dia.ToString("dd-MM-yyyy")
+        End Function
+
+    End Module
+
+End Namespace
+
+Namespace GalmelioMais.Core.Extensions.Data
+
+    Public Module DataTablesDicionario
+
+        ''' <summary>
+        ''' One entry per row: the key column's value to the value column's value.
+        ''' </summary>
+        <Extension>
+        Public Function ToDictionary(Of TChave, TValor)(dt As DataTable, chave As String, valor As String) As Dictionary(Of TChave, TValor)
+            Return dt.Rows.Cast(Of DataRow).ToDictionary(Function(r) r.Try(Of TChave)(chave, Nothing), Function(r) r.Try(Of TValor)(valor, Nothing))
+        End Function
+
+    End Module
+
+End Namespace

@@ -15,3 +15,18 @@ Namespace GalmelioDal.SubSonicHelper.Provider
     End Class
 
 End Namespace
+
+Namespace GalmelioDal.SubSonicHelper.ConnString
+
+    ''' <summary>
+    ''' Each provider's connection string, for the SQL helper.
+    ''' </summary>
+    Public Class SubsonicProviderHelpers
+        Public Shared ReadOnly Property Ident As String
+            Get
+                Return Provider.SubsonicProviderHelpers.Ident.DefaultConnectionString
+            End Get
+        End Property
+    End Class
+
+End Namespace
