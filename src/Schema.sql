@@ -36,3 +36,4 @@ CREATE TABLE P_Professor (PK_Professor INTEGER PRIMARY KEY, Nome TEXT);
 CREATE TABLE A_FichaApoio (PK_FichaApoio INTEGER PRIMARY KEY, FK_Aluno INTEGER, Fk_Disciplina INTEGER, FK_ProfessorApoio INTEGER, Grupo TEXT, AnoLectivo INTEGER);
 CREATE TABLE A_SumarioApoioIndividual (PK_SumarioApoioIndividual INTEGER PRIMARY KEY, FK_Disciplina INTEGER, FK_Professor INTEGER, Grupo TEXT, DataSumario DATETIME, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE A_SumarioFaltaApoioIndividual (PK_SumarioFaltaApoioIndividual INTEGER PRIMARY KEY, FK_Aluno INTEGER, FK_Disciplina INTEGER, DataFalta DATETIME, HoraInicio TEXT, HoraTermo TEXT, FK_SumarioApoio INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
+CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT);
