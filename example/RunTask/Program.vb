@@ -19,7 +19,7 @@ Public Module Program
         Next
         Preparar(ligacoes)
         Dim resultado = Correr(ligacoes, args(0), If(args.Length > 1, args(1), "Run"), args.Skip(2).ToArray())
-        If resultado IsNot Nothing Then Console.WriteLine(resultado.ToJson())
+        If resultado IsNot Nothing Then Console.WriteLine(StringExtensions.ToJson(resultado))
         Return 0
     End Function
 
@@ -29,8 +29,11 @@ Public Module Program
     Public Sub Preparar(ligacoes As Dictionary(Of BdItem, String))
         For Each par In ligacoes
             SQL.SetConnectionString(par.Key, par.Value)
-            Dim provider = GetType(SubsonicProviderHelpers).GetProperty(par.Key.ToString())
-            If provider IsNot Nothing Then DirectCast(provider.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(par.Value)
+        Next
+        ' BdItem's aliases make its ToString ambiguous (Basico may print as Gestao_Alunos), so each provider is found by its own name.
+        For Each propriedade In GetType(SubsonicProviderHelpers).GetProperties()
+            Dim bd As BdItem
+            If [Enum].TryParse(propriedade.Name, bd) AndAlso ligacoes.ContainsKey(bd) Then DirectCast(propriedade.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(ligacoes(bd))
         Next
     End Sub
 
