@@ -37,3 +37,9 @@ CREATE TABLE A_FichaApoio (PK_FichaApoio INTEGER PRIMARY KEY, FK_Aluno INTEGER, 
 CREATE TABLE A_SumarioApoioIndividual (PK_SumarioApoioIndividual INTEGER PRIMARY KEY, FK_Disciplina INTEGER, FK_Professor INTEGER, Grupo TEXT, DataSumario DATETIME, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE A_SumarioFaltaApoioIndividual (PK_SumarioFaltaApoioIndividual INTEGER PRIMARY KEY, FK_Aluno INTEGER, FK_Disciplina INTEGER, DataFalta DATETIME, HoraInicio TEXT, HoraTermo TEXT, FK_SumarioApoio INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT);
+CREATE TABLE Log (IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
+CREATE TABLE Numbers (Number INTEGER PRIMARY KEY);
+CREATE TABLE SisoDbIdentities (EntityName TEXT, CurrentId INTEGER);
+CREATE TABLE DadosEscolaStructure (Json TEXT);
+CREATE TABLE HistoricoVersoes (AppKey TEXT, Versao INTEGER, CreatedOn DATETIME);
+CREATE TABLE PAA_Licenca (LicencaValue TEXT, CreatedOn DATETIME);
