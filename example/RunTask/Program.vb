@@ -30,10 +30,10 @@ Public Module Program
         For Each par In ligacoes
             SQL.SetConnectionString(par.Key, par.Value)
         Next
-        ' BdItem's aliases make its ToString ambiguous (Basico may print as Gestao_Alunos), so each provider is found by its own name.
+        ' A BdItem's name may be any of its aliases, so each provider is found by its own name.
         For Each propriedade In GetType(SubsonicProviderHelpers).GetProperties()
-            Dim bd As BdItem
-            If [Enum].TryParse(propriedade.Name, bd) AndAlso ligacoes.ContainsKey(bd) Then DirectCast(propriedade.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(ligacoes(bd))
+            Dim bd = DirectCast([Enum].Parse(GetType(BdItem), propriedade.Name), BdItem)
+            If ligacoes.ContainsKey(bd) Then DirectCast(propriedade.GetValue(Nothing), SubSonic.DataProvider).SetDefaultConnectionString(ligacoes(bd))
         Next
     End Sub
 

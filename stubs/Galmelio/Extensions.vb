@@ -85,6 +85,14 @@ Namespace GalmelioMais.Core.Extensions
             Return html.Append("</table>").ToString()
         End Function
 
+        ''' <summary>
+        ''' The text with each quote doubled, to go inside an SQL literal.
+        ''' </summary>
+        <Extension>
+        Public Function EscapeToSql(texto As String) As String
+            Return If(texto, "").Replace("'", "''")
+        End Function
+
     End Module
 
 End Namespace
