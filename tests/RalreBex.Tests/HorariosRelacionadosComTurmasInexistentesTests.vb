@@ -44,6 +44,7 @@ Public Class HorariosOrfaosListarHorarioDaTurmaTests
         Assert.Equal({"Rita Sousa", "Jorge Lima"}, aulas(0).Agrupado.Select(Function(a) a.Professor))
         Assert.Equal({"PORT", "S4", "1.º ano A"}, {aulas(0).Disciplina, aulas(0).Sala, aulas(0).NomeAnoTurma})
         Assert.Equal({12, "n/a"}, {CObj(aulas(1).PK_Horario), aulas(1).Sala})
+        Assert.Empty(DirectCast(bd.Correr(HorariosOrfaosListarTests.Classe, "ListarHorarioDaTurma", 0, #10/1/2024#, #10/31/2024#), List(Of DTOHorario)))
     End Sub
 
 End Class
@@ -56,6 +57,8 @@ Public Class HorariosOrfaosApagarCasosTests
         bd.Correr(HorariosOrfaosListarTests.Classe, "ApagarCasos", "ana", "10.0.0.5")
         Assert.Equal("10,11,12,14,15", bd.Valor("select group_concat(PK_Horario) from H_Horario"))
         Assert.Contains(vbCrLf & "13;", CStr(bd.Valor("select Descricao from D_Log where Tipo = '3F3F9278-3355-4370-98E9-D579660803CF'")))
+        bd.Correr(HorariosOrfaosListarTests.Classe, "ApagarCasos", "ana", "10.0.0.5")
+        Assert.Equal(1L, bd.Valor("select count(*) from D_Log"))
     End Sub
 
 End Class
