@@ -4,9 +4,9 @@ CREATE TABLE D_Log (PK_Log INTEGER PRIMARY KEY, IP TEXT, Tipo TEXT, Descricao TE
 CREATE TABLE D_Configuracao (Smtp TEXT);
 
 CREATE TABLE I_IdentAluno (PK_IdentAluno INTEGER PRIMARY KEY, NumeroProcesso INTEGER, Nome TEXT, OutroDocIdent TEXT);
-CREATE TABLE I_AnoLectivo (PK_AnoLectivo INTEGER PRIMARY KEY, Ano INTEGER, Activo INTEGER, P1DataInicio DATETIME, P1DataFim DATETIME, P2DataInicio DATETIME, P2DataFim DATETIME, P3DataInicio DATETIME, P3DataFim DATETIME);
+CREATE TABLE D_AnoLectivo (PK_AnoLectivo INTEGER PRIMARY KEY, Ano INTEGER, Activo INTEGER, P1DataInicio DATETIME, P1DataFim DATETIME, P2DataInicio DATETIME, P2DataFim DATETIME, P3DataInicio DATETIME, P3DataFim DATETIME);
 CREATE TABLE D_NotificacaoSistema (PK_NotificacaoSistema INTEGER PRIMARY KEY, Titulo TEXT, Mensagem TEXT, Remetente TEXT, CreatedOn DATETIME);
-CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER);
+CREATE TABLE D_NomeAnoEscolar (PK_NomeAnoEscolar INTEGER PRIMARY KEY, FK_NivelEnsino INTEGER, Nome TEXT);
 CREATE TABLE D_HabilitacoesSecundario (PK_HabilitacoesSecundario INTEGER PRIMARY KEY, FK_Aluno INTEGER, Activo INTEGER, Despacho INTEGER, MediaDeAcesso REAL);
 CREATE TABLE D_HabilitacoesSecundarioNotas (PK_HabilitacoesSecundarioNotas INTEGER PRIMARY KEY, FK_HabilitacoesSecundario INTEGER, FK_Disciplina INTEGER, FK_GrupoOpcaoDisciplinar INTEGER, FK_TipoDisciplina INTEGER, Nota10Ano TEXT, Nota11Ano TEXT, NotaFinal TEXT);
 CREATE TABLE D_Habilitacoes1Ciclo (PK_Habilitacoes1Ciclo INTEGER PRIMARY KEY, FK_Aluno INTEGER);
@@ -28,7 +28,7 @@ CREATE TABLE C_ParametroSecundarioAnoEscolar (FK_Parametro INTEGER, FK_AnoEscola
 CREATE TABLE C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 CREATE TABLE C_ParametroAvaliacaoAnoEscolar (FK_Parametro INTEGER, FK_AnoEscolar INTEGER, Disponivel INTEGER);
 
-CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Designacao TEXT, Previstas1P INTEGER, Previstas2P INTEGER, Previstas3P INTEGER, FK_ProfessorDirectorTurma INTEGER, CreatedBy TEXT);
+CREATE TABLE M_Turma (PK_Turma INTEGER PRIMARY KEY, AnoLectivo INTEGER, FK_Ano INTEGER, Designacao TEXT, Previstas1P INTEGER, Previstas2P INTEGER, Previstas3P INTEGER, FK_ProfessorDirectorTurma INTEGER, CreatedBy TEXT, FK_Escola INTEGER);
 CREATE TABLE M_Matricula (PK_Matricula INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Aluno INTEGER, FK_SituacaoDaMatricula INTEGER, DataSituacaoDaMatricula DATETIME, ModifiedBy TEXT, ModifiedOn DATETIME, FK_Nivel INTEGER);
 CREATE TABLE M_OfertaCurricular (PK_OfertaCurricular INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_MatrizCurricular INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE M_OfertaTurno (PK_OfertaTurno INTEGER PRIMARY KEY, FK_OfertaCurricular INTEGER, Numero INTEGER, Previstas1P INTEGER, Previstas2P INTEGER, Previstas3P INTEGER);
@@ -40,6 +40,13 @@ CREATE TABLE D_ExpRegularMISILOG (PK_ExpRegularMISILOG INTEGER PRIMARY KEY, Mome
 CREATE TABLE M_OfertaProfessor (PK_OfertaProfessor INTEGER PRIMARY KEY, FK_OfertaTurno INTEGER, FK_Professor INTEGER, Activo INTEGER);
 CREATE TABLE D_Escola (PK_Escola INTEGER PRIMARY KEY, FK_Dre INTEGER, Nif TEXT, NomeEscola TEXT, CodigoEscola TEXT, UsaSemestres INTEGER, AnoInicialSemestres INTEGER);
 
+CREATE TABLE D_Sala (PK_Sala INTEGER PRIMARY KEY, Abreviatura TEXT);
+CREATE TABLE D_Disciplina (PK_Disciplina INTEGER PRIMARY KEY, Sigla TEXT, NomeExtenso TEXT);
+CREATE TABLE D_ActividadesNaoLectiva (PK_ActividadesNaoLectiva INTEGER PRIMARY KEY, Actividade TEXT);
+CREATE TABLE P_Professor (PK_Professor INTEGER PRIMARY KEY, Nome TEXT);
+CREATE TABLE A_FichaApoio (PK_FichaApoio INTEGER PRIMARY KEY, FK_Aluno INTEGER, Fk_Disciplina INTEGER, FK_ProfessorApoio INTEGER, Grupo TEXT, AnoLectivo INTEGER);
+CREATE TABLE A_SumarioApoioIndividual (PK_SumarioApoioIndividual INTEGER PRIMARY KEY, FK_Disciplina INTEGER, FK_Professor INTEGER, Grupo TEXT, DataSumario DATETIME, HoraInicio TEXT, HoraTermo TEXT);
+CREATE TABLE A_SumarioFaltaApoioIndividual (PK_SumarioFaltaApoioIndividual INTEGER PRIMARY KEY, FK_Aluno INTEGER, FK_Disciplina INTEGER, DataFalta DATETIME, HoraInicio TEXT, HoraTermo TEXT, FK_SumarioApoio INTEGER, ModifiedBy TEXT, ModifiedOn DATETIME);
 CREATE TABLE Log (IP TEXT, Tipo TEXT, Descricao TEXT, Ficheiro BLOB, NomeFicheiro TEXT, CreatedOn DATETIME, CreatedBy TEXT, ModifiedOn DATETIME, ModifiedBy TEXT);
 CREATE TABLE Numbers (Number INTEGER PRIMARY KEY);
 CREATE TABLE SisoDbIdentities (EntityName TEXT, CurrentId INTEGER);
@@ -48,7 +55,6 @@ CREATE TABLE HistoricoVersoes (AppKey TEXT, Versao INTEGER, CreatedOn DATETIME);
 CREATE TABLE PAA_Licenca (LicencaValue TEXT, CreatedOn DATETIME);
 CREATE TABLE AnosCriteriosAvaliacaoStructure (Id INTEGER PRIMARY KEY, Json TEXT);
 
-CREATE TABLE P_Professor (PK_Professor INTEGER PRIMARY KEY, Nome TEXT);
 CREATE TABLE P_ProfessorSumario (PK_ProfessorSumario INTEGER PRIMARY KEY, FK_Turma INTEGER, FK_Disciplina INTEGER, FK_OfertaTurno INTEGER, FK_ProfessorQueFoiSubstituido INTEGER, FK_DisciplinaQueFoiSubstituida INTEGER, FK_OfertaTurnoDiscSubstituida INTEGER, DataSumario DATETIME, HoraInicio TEXT, HoraTermo TEXT);
 CREATE TABLE P_ProfessorPresenteSumario (PK_ProfessorPresenteSumario INTEGER PRIMARY KEY, FK_ProfessorSumario INTEGER, FK_Professor INTEGER);
 CREATE TABLE P_ProfessorFalta (PK_ProfessorFalta INTEGER PRIMARY KEY, FK_Professor INTEGER, Aplicacao TEXT, Dia DATETIME);

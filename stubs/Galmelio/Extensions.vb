@@ -137,6 +137,11 @@ Namespace GalmelioMais.Core.Extensions
             Return data.ToString("dd\/MM\/yyyy HH:mm:ss")
         End Function
 
+        <Extension>
+        Public Function To_ddmmyyyy_ZeroPadded(dia As Date) As String
+            Return dia.ToString("dd-MM-yyyy")
+        End Function
+
     End Module
 
     Public Module Strings

@@ -4,7 +4,7 @@ Public Class RecalcularCumprimentoDasPrevistasTests
     ' Summaries: offer 10 in P1, in P2 and in a gap between periods; offer 20 in P1 and in P3 (where it plans none).
     Private Shared Function Preparar(semestres As Integer) As Bd
         Dim bd As New Bd()
-        bd.X("insert into I_AnoLectivo (PK_AnoLectivo, Ano, Activo, P1DataInicio, P1DataFim, P2DataInicio, P2DataFim, P3DataInicio, P3DataFim) values (1, 2024, 1, '2024-09-01 00:00:00', '2024-12-15 00:00:00', '2025-01-05 00:00:00', '2025-03-31 00:00:00', '2025-04-10 00:00:00', '2025-06-30 00:00:00');" &
+        bd.X("insert into D_AnoLectivo (PK_AnoLectivo, Ano, Activo, P1DataInicio, P1DataFim, P2DataInicio, P2DataFim, P3DataInicio, P3DataFim) values (1, 2024, 1, '2024-09-01 00:00:00', '2024-12-15 00:00:00', '2025-01-05 00:00:00', '2025-03-31 00:00:00', '2025-04-10 00:00:00', '2025-06-30 00:00:00');" &
              "insert into D_Escola (PK_Escola, UsaSemestres, AnoInicialSemestres) values (1, " & semestres & ", 2024);" &
              "insert into P_Professor (PK_Professor, Nome) values (1, 'Ana'), (2, 'Rui'); insert into M_Turma (PK_Turma, AnoLectivo, FK_ProfessorDirectorTurma) values (1, 2024, 1);" &
              "insert into C_MatrizCurricular (PK_MatrizCurricular, FK_Disciplina) values (7, 300), (8, 301); insert into M_OfertaCurricular (PK_OfertaCurricular, FK_Turma, FK_MatrizCurricular) values (1, 1, 7), (2, 1, 8);" &

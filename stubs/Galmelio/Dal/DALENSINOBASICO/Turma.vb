@@ -5,14 +5,22 @@ Namespace GalmelioDal.DALENSINOBASICO
         Inherits SubSonic.ActiveRecord(Of Turma)
 
         Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("M_Turma", SubSonicHelper.Provider.SubsonicProviderHelpers.Basico,
-            Columns.Pk_Turma, Columns.AnoLectivo, Columns.Fk_Ano, Columns.Designacao)
+            Columns.Pk_Turma, Columns.AnoLectivo, Columns.Fk_Ano, Columns.Designacao, Columns.CreatedBy)
 
         Public Class Columns
             Public Const Pk_Turma As String = "PK_Turma"
             Public Const AnoLectivo As String = "AnoLectivo"
             Public Const Fk_Ano As String = "FK_Ano"
             Public Const Designacao As String = "Designacao"
+            Public Const CreatedBy As String = "CreatedBy"
         End Class
+
+        Public Sub New()
+        End Sub
+
+        Public Sub New(keyID As Object)
+            LoadByKey(keyID)
+        End Sub
 
         Public Shared ReadOnly Property Pk_TurmaColumn As SubSonic.TableSchema.TableColumn
             Get

@@ -1,10 +1,10 @@
-' Stand-in for the data-access layer's school-year record (I_AnoLectivo in the Ident database).
+' Stand-in for the data-access layer's school-year record (D_AnoLectivo in the Ident database).
 Namespace GalmelioDal.DALIDENT
 
     Public Class AnoLectivo
         Inherits SubSonic.ActiveRecord(Of AnoLectivo)
 
-        Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("I_AnoLectivo", SubSonicHelper.Provider.SubsonicProviderHelpers.Ident,
+        Public Shared ReadOnly Schema As New SubSonic.TableSchema.Table("D_AnoLectivo", SubSonicHelper.Provider.SubsonicProviderHelpers.Ident,
             Columns.Pk_AnoLectivo, Columns.Ano, Columns.Activo, Columns.P1DataInicio, Columns.P1DataFim, Columns.P2DataInicio, Columns.P2DataFim, Columns.P3DataInicio, Columns.P3DataFim)
 
         Public Class Columns

@@ -42,6 +42,12 @@ Namespace GalmelioDal.DALIDENT
             LoadByParam(columnName, columnValue)
         End Sub
 
+        Public Shared ReadOnly Property Fk_SalaColumn As SubSonic.TableSchema.TableColumn
+            Get
+                Return Schema.GetColumn(Columns.Fk_Sala)
+            End Get
+        End Property
+
         Public ReadOnly Property Dia As Date
             Get
                 Return GetColumnValue(Of Date)(Columns.Dia)
