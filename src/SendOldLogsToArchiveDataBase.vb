@@ -37,7 +37,7 @@ Public Class SendOldLogsToArchiveDataBase
             GalmelioMais.Core.SQL.X(GalmelioMais.Core.Shared.BdItem.Gestao_Alunos, _
              "DELETE TOP (50) FROM D_Log " & _
              "OUTPUT deleted.IP, deleted.Tipo, deleted.Descricao, deleted.Ficheiro, deleted.NomeFicheiro, deleted.CreatedOn, deleted.CreatedBy, getdate(), '' " & _
-             "INTO {0}.dbo.Log".FormatWith(GalmelioMais.Core.SQL.GetBdName(GalmelioMais.Core.Shared.BdItem.Imagens)), 600, New List(Of System.Data.SqlClient.SqlParameter))
+             "INTO {0}.dbo.Log WHERE CreatedOn < @limite".FormatWith(GalmelioMais.Core.SQL.GetBdName(GalmelioMais.Core.Shared.BdItem.Imagens)), 600, New List(Of System.Data.SqlClient.SqlParameter) From {GalmelioMais.Core.SQL.Parameter("@limite", Now.AddDays(-NUMBER_DAYS_LOGS_TO_STAY))})
         End While
 
     End Sub

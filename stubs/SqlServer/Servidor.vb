@@ -34,14 +34,13 @@ Namespace SqlServer
             sql = Regex.Replace(sql, "\bisnull\s*\(", "ifnull(", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\b[\w-]+\.dbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "\bdbo\.(\w+)", "$1", RegexOptions.IgnoreCase)
-            sql = Regex.Replace(sql, "^\s*select\s+(.*?)\s+into\s+(\w+)\s+from\b", "create table $2 as select $1 from", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "'(\d{4})(0[1-9]|1[0-2])(0[1-9]|[12]\d|3[01])'", "'$1-$2-$3 00:00:00'")
             sql = Regex.Replace(sql, "\bconvert\s*\(\s*\w+\s*(\(\s*\d+\s*\))?\s*,\s*([^,()]+?)\s*(,\s*\d+\s*)?\)", "cast($2 as text)", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "^\s*select\s+top\s*\(?\s*(\d+)\s*\)?\s(.*)$", "select $2 LIMIT $1", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
-            ' DELETE TOP (n) FROM t OUTPUT cols INTO target: the first n rows' cols go into target, then those rows leave t.
-            sql = Regex.Replace(sql, "^\s*delete\s+top\s*\(\s*(\d+)\s*\)\s*from\s+(\w+)\s+output\s+(.+?)\s+into\s+(\w+)\s*$",
-                                Function(m) String.Format("insert into {3} select {2} from {1} where rowid in (select rowid from {1} order by rowid limit {0}); delete from {1} where rowid in (select rowid from {1} order by rowid limit {0})",
-                                                          m.Groups(1).Value, m.Groups(2).Value, Regex.Replace(m.Groups(3).Value, "\bdeleted\.", "", RegexOptions.IgnoreCase), m.Groups(4).Value), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
+            ' DELETE TOP (n) FROM t OUTPUT cols INTO target [WHERE w]: the first n rows (that match w) put their cols into target, then leave t.
+            sql = Regex.Replace(sql, "^\s*delete\s+top\s*\(\s*(\d+)\s*\)\s*from\s+(\w+)\s+output\s+(.+?)\s+into\s+(\w+)\s*(where\s+.+?)?\s*$",
+                                Function(m) String.Format("insert into {3} select {2} from {1} where rowid in (select rowid from {1} {4} order by rowid limit {0}); delete from {1} where rowid in (select rowid from {1} {4} order by rowid limit {0})",
+                                                          m.Groups(1).Value, m.Groups(2).Value, Regex.Replace(m.Groups(3).Value, "\bdeleted\.", "", RegexOptions.IgnoreCase), m.Groups(4).Value, m.Groups(5).Value), RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "^\s*delete\s+(?!from\b)(\w+)\s+where\b", "delete from $1 where", RegexOptions.IgnoreCase)
             sql = Regex.Replace(sql, "^\s*select\s+(.+?)\s+into\s+(\w+)\s+from\b", "create table $2 as select $1 from", RegexOptions.IgnoreCase Or RegexOptions.Singleline)
             sql = Regex.Replace(sql, "\b(\d+)(and|or)\b", "$1 $2", RegexOptions.IgnoreCase)
