@@ -1,4 +1,4 @@
-' Stand-in for the client of the i9 analytics service (not to be had): each event, with its messages, is appended as one JSON line to the file named by appSettings "Telemetry.Ficheiro".
+' Stand-in for the client of the analytics service (not to be had): each event, with its messages, is appended as one JSON line to the file named by appSettings "Telemetry.Ficheiro".
 Imports System.Configuration
 Imports ServiceStack
 

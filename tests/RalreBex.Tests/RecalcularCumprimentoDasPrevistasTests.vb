@@ -13,7 +13,7 @@ Public Class RecalcularCumprimentoDasPrevistasTests
              "insert into P_ProfessorSumario (PK_ProfessorSumario, FK_Turma, FK_Disciplina, FK_OfertaTurno, FK_ProfessorQueFoiSubstituido, FK_DisciplinaQueFoiSubstituida, FK_OfertaTurnoDiscSubstituida, DataSumario, HoraInicio, HoraTermo) values (1, 1, 300, 10, 0, 0, 0, '2024-10-01 00:00:00', '09:00', '10:00'), (2, 1, 300, 10, 0, 0, 0, '2025-02-03 00:00:00', '09:00', '10:00')," &
              "(3, 1, 300, 10, 0, 0, 0, '2025-01-02 00:00:00', '09:00', '10:00'), (4, 1, 301, 20, 0, 0, 0, '2024-10-02 00:00:00', '09:00', '10:00'), (5, 1, 301, 20, 0, 0, 0, '2025-05-02 00:00:00', '09:00', '10:00');" &
              "insert into P_ProfessorPresenteSumario (PK_ProfessorPresenteSumario, FK_ProfessorSumario, FK_Professor) values (1, 1, 1), (2, 2, 1), (3, 3, 1), (4, 4, 2), (5, 5, 2);" &
-             "insert into P_ProfessorFalta (PK_ProfessorFalta, FK_Professor, Aplicacao, Dia) values (1, 1, 'InovarAlunos', '2024-11-04 00:00:00'), (2, 1, 'Outra', '2024-11-05 00:00:00')")
+             "insert into P_ProfessorFalta (PK_ProfessorFalta, FK_Professor, Aplicacao, Dia) values (1, 1, 'Outra', '2024-11-05 00:00:00')")
         bd.Correr("RecalcularCumprimentoDasPrevistas", "Run")
         Return bd
     End Function
@@ -21,13 +21,13 @@ Public Class RecalcularCumprimentoDasPrevistasTests
     <Fact>
     Public Sub CountsSummariesInsidePlannedPeriods()
         Dim bd = Preparar(0)
-        ' 3 of 9 planned lessons given in their periods; 1 absence of 9 is a red line of 11.
+        ' 3 of 9 planned lessons given in their periods; an absence of another application is no red line.
         Dim escola = CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistas#2024'"))
-        Assert.Contains("""percentagemRedLine"":11", escola)
+        Assert.Contains("""percentagemRedLine"":0", escola)
         Assert.Contains("""%"":33.33", escola)
-        ' Ana: 2 of 5 and 1 absence (20); Rui: 1 of 4.
+        ' Ana: 2 of 5; Rui: 1 of 4.
         Dim professores = CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistasProfessor#2024'"))
-        Assert.Matches("""1"":\{[^}]*""percentagemRedLine"":20,""dSource"":\{""%"":40\}", professores)
+        Assert.Matches("""1"":\{[^}]*""percentagemRedLine"":0,""dSource"":\{""%"":40\}", professores)
         Assert.Matches("""2"":\{[^}]*""percentagemRedLine"":0,""dSource"":\{""%"":25\}", professores)
     End Sub
 

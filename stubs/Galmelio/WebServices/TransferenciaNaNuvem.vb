@@ -12,6 +12,7 @@ Namespace GalmelioServices.GalmelioMaisWS.TransferenciaNaNuvem
         ''' The names of the files waiting for that school, in the folder's subfolder named after its code.
         ''' </summary>
         Public Function GetListOfStudentFileNamesToCallingSchool(codigoEscola As String) As List(Of String)
+            If String.IsNullOrEmpty(codigoEscola) Then Return New List(Of String)
             Dim pasta = IO.Path.Combine(AppDomain.CurrentDomain.BaseDirectory, ConfigurationManager.AppSettings("Transferencias.Pasta"), codigoEscola)
             If Not IO.Directory.Exists(pasta) Then Return New List(Of String)
             Return IO.Directory.GetFiles(pasta).Select(Function(f) IO.Path.GetFileName(f)).ToList()
