@@ -48,13 +48,90 @@ Namespace GalmelioMais.Core.Extensions.Data
             Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(coluna))).Select(Function(r) CInt(r(coluna))).Distinct().ToList()
         End Function
 
+        ''' <summary>
+        ''' The distinct non-null values of the first column, converted to T, in the order they first appear.
+        ''' </summary>
+        <Extension>
+        Public Function Distinct(Of T)(dt As DataTable) As List(Of T)
+            Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).Select(Function(r) CType(Conversions.ChangeType(r(0), GetType(T)), T)).Distinct().ToList()
+        End Function
+
+        <Extension>
+        Public Function ColumnNames(dt As DataTable) As List(Of String)
+            Return dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
+        End Function
+
+        ''' <summary>
+        ''' One T per row, each property filled from the column of the same name (any case).
+        ''' </summary>
+        <Extension>
+        Public Function ToTypedList(Of T As New)(dt As DataTable) As List(Of T)
+            Dim lista As New List(Of T)
+            For Each row As DataRow In dt.Rows
+                Dim item As New T
+                For Each p In GetType(T).GetProperties().Where(Function(x) x.CanWrite AndAlso dt.Columns.Contains(x.Name))
+                    If Not IsDBNull(row(p.Name)) Then p.SetValue(item, Conversions.ChangeType(row(p.Name), p.PropertyType))
+                Next
+                lista.Add(item)
+            Next
+            Return lista
+        End Function
+
+        ''' <summary>
+        ''' One entry per row: the key column's value to the value column's value.
+        ''' </summary>
+        <Extension>
+        Public Function ToDictionary(Of TChave, TValor)(dt As DataTable, colunaChave As String, colunaValor As String) As Dictionary(Of TChave, TValor)
+            Dim dicionario As New Dictionary(Of TChave, TValor)
+            For Each r As DataRow In dt.Rows
+                dicionario(CType(Conversions.ChangeType(r(colunaChave), GetType(TChave)), TChave)) = CType(Conversions.ChangeType(r(colunaValor), GetType(TValor)), TValor)
+            Next
+            Return dicionario
+        End Function
+
     End Module
 
 End Namespace
 
 Namespace GalmelioMais.Core.Extensions
 
-    Public Module Dashboards
+    Public Module Strings
+
+        ''' <summary>
+        ''' String.Format with the text as the format.
+        ''' </summary>
+        <Extension>
+        Public Function FormatWith(texto As String, ParamArray args() As Object) As String
+            Return String.Format(texto, args)
+        End Function
+
+        ''' <summary>
+        ''' The text with each quote doubled, to go inside an SQL literal.
+        ''' </summary>
+        <Extension>
+        Public Function EscapeToSql(texto As String) As String
+            Return If(texto, "").Replace("'", "''")
+        End Function
+
+        ''' <summary>
+        ''' The table as an HTML table with that border: a header row of column names, then one row per data row.
+        ''' </summary>
+        <Extension>
+        Public Function ToHTML(dt As DataTable, border As Integer) As String
+            Dim html As New Text.StringBuilder("<table border=""" & border & """><tr>")
+            For Each c As DataColumn In dt.Columns
+                html.Append("<th>" & Net.WebUtility.HtmlEncode(c.ColumnName) & "</th>")
+            Next
+            html.Append("</tr>")
+            For Each r As DataRow In dt.Rows
+                html.Append("<tr>" & String.Concat(r.ItemArray.Select(Function(v) "<td>" & Net.WebUtility.HtmlEncode(Convert.ToString(v)) & "</td>")) & "</tr>")
+            Next
+            Return html.Append("</table>").ToString()
+        End Function
+
+    End Module
+
+    Public Module Datas
 
         ''' <summary>
         ''' The date as a 'yyyyMMdd' literal, which SQL Server reads the same in every language.
@@ -63,6 +140,31 @@ Namespace GalmelioMais.Core.Extensions
         Public Function ToSqlDate(data As Date) As String
             Return data.ToString("yyyyMMdd")
         End Function
+
+        ''' <summary>
+        ''' The date as yyyy-MM-dd text, which CDate reads back.
+        ''' </summary>
+        <Extension>
+        Public Function To_yyyymmdd_ZeroPadded(data As Date) As String
+            Return data.ToString("yyyy-MM-dd")
+        End Function
+
+        <Extension>
+        Public Function To_ddmmyyyy_ZeroPadded(dia As Date) As String
+            Return dia.ToString("dd-MM-yyyy")
+        End Function
+
+        ''' <summary>
+        ''' The date and time as dd/MM/yyyy HH:mm:ss.
+        ''' </summary>
+        <Extension>
+        Public Function To_ddmmyyyyhhmmss(data As Date) As String
+            Return data.ToString("dd\/MM\/yyyy HH:mm:ss")
+        End Function
+
+    End Module
+
+    Public Module Objectos
 
         <Extension>
         Public Function [Implements](tipo As Type, interfaceType As Type) As Boolean
@@ -87,144 +189,14 @@ Namespace GalmelioMais.Core.Extensions
 
 End Namespace
 
-Namespace GalmelioMais.Core.Extensions.Data
-
-    Public Module DashboardsData
-
-        ''' <summary>
-        ''' One T per row, each property filled from the column of the same name (any case).
-        ''' </summary>
-        <Extension>
-        Public Function ToTypedList(Of T As New)(dt As DataTable) As List(Of T)
-            Dim lista As New List(Of T)
-            For Each row As DataRow In dt.Rows
-                Dim item As New T
-                For Each p In GetType(T).GetProperties().Where(Function(x) x.CanWrite AndAlso dt.Columns.Contains(x.Name))
-                    If Not IsDBNull(row(p.Name)) Then p.SetValue(item, Conversions.ChangeType(row(p.Name), p.PropertyType))
-                Next
-                lista.Add(item)
-            Next
-            Return lista
-        End Function
-
-    End Module
-
-End Namespace
-
 Namespace GalmelioMais.Core.Extensions.Collections
 
-    Public Module DashboardsCollections
+    Public Module Dicionarios
 
         <Extension>
         Public Function [Try](Of TChave, TValor)(dicionario As IDictionary(Of TChave, TValor), chave As TChave, valorPorDefeito As TValor) As TValor
             Dim valor As TValor = Nothing
             Return If(dicionario.TryGetValue(chave, valor), valor, valorPorDefeito)
-        End Function
-
-    End Module
-
-End Namespace
-
-Namespace GalmelioMais.Core.Extensions
-
-    Public Module Datas
-
-        ''' <summary>
-        ''' The date and time as dd/MM/yyyy HH:mm:ss.
-        ''' </summary>
-        <Extension>
-        Public Function To_ddmmyyyyhhmmss(data As Date) As String
-            Return data.ToString("dd\/MM\/yyyy HH:mm:ss")
-        End Function
-
-        <Extension>
-        Public Function To_ddmmyyyy_ZeroPadded(dia As Date) As String
-            Return dia.ToString("dd-MM-yyyy")
-        End Function
-
-    End Module
-
-    Public Module Strings
-
-        ''' <summary>
-        ''' String.Format with the text as the format.
-        ''' </summary>
-        <Extension>
-        Public Function FormatWith(texto As String, ParamArray args() As Object) As String
-            Return String.Format(texto, args)
-        End Function
-
-        ''' <summary>
-        ''' The text with each quote doubled, to go inside an SQL literal.
-        ''' </summary>
-        <Extension>
-        Public Function EscapeToSql(texto As String) As String
-            Return If(texto, "").Replace("'", "''")
-        End Function
-
-    End Module
-
-End Namespace
-
-Namespace GalmelioMais.Core.Extensions
-
-    Public Module Formatacao
-
-        ''' <summary>
-        ''' The date as yyyy-MM-dd text, which CDate reads back.
-        ''' </summary>
-        <Extension>
-        Public Function To_yyyymmdd_ZeroPadded(data As Date) As String
-            Return data.ToString("yyyy-MM-dd")
-        End Function
-
-        ''' <summary>
-        ''' The table as an HTML table with that border: a header row of column names, then one row per data row.
-        ''' </summary>
-        <Extension>
-        Public Function ToHTML(dt As DataTable, border As Integer) As String
-            Dim html As New Text.StringBuilder("<table border=""" & border & """><tr>")
-            For Each c As DataColumn In dt.Columns
-                html.Append("<th>" & Net.WebUtility.HtmlEncode(c.ColumnName) & "</th>")
-            Next
-            html.Append("</tr>")
-            For Each r As DataRow In dt.Rows
-                html.Append("<tr>" & String.Concat(r.ItemArray.Select(Function(v) "<td>" & Net.WebUtility.HtmlEncode(Convert.ToString(v)) & "</td>")) & "</tr>")
-            Next
-            Return html.Append("</table>").ToString()
-        End Function
-
-    End Module
-
-End Namespace
-
-Namespace GalmelioMais.Core.Extensions.Data
-
-    Public Module DataTablesIssue6
-
-        <Extension>
-        Public Function ColumnNames(dt As DataTable) As List(Of String)
-            Return dt.Columns.Cast(Of DataColumn)().Select(Function(c) c.ColumnName).ToList()
-        End Function
-
-        ''' <summary>
-        ''' The distinct non-null values of the first column, converted to T, in the order they first appear.
-        ''' </summary>
-        <Extension>
-        Public Function Distinct(Of T)(dt As DataTable) As List(Of T)
-            Return dt.Rows.Cast(Of DataRow)().Where(Function(r) Not IsDBNull(r(0))).Select(Function(r) CType(Conversions.ChangeType(r(0), GetType(T)), T)).Distinct().ToList()
-        End Function
-
-        ''' <summary>
-        ''' One entry per row: the key column's value to the value column's value.
-        ''' </summary>
-        <Extension>
-        Public Function ToDictionary(Of TChave, TValor)(dt As DataTable, colunaChave As String, colunaValor As String) As Dictionary(Of TChave, TValor)
-            Dim dicionario As New Dictionary(Of TChave, TValor)
-            For Each r As DataRow In dt.Rows
-                dicionario(CType(Conversions.ChangeType(r(colunaChave), GetType(TChave)), TChave)) = CType(Conversions.ChangeType(r(colunaValor), GetType(TValor)), TValor)
-            Next
-            Return dicionario
         End Function
 
     End Module

@@ -1,4 +1,5 @@
 ' Stand-in for the framework's general helpers: only those the tasks call.
+Imports GalmelioMais.Core.Extensions
 Namespace GalmelioServices.GLOBAL_
 
     Public Class UtilService
@@ -47,7 +48,7 @@ Namespace GalmelioServices.GLOBAL_
         ''' "coluna >= 'yyyyMMdd'", from that day on.
         ''' </summary>
         Public Function SQLDateGreaterOrEqual(coluna As String, dia As Date) As String
-            Return coluna & " >= '" & dia.ToString("yyyyMMdd") & "'"
+            Return coluna & " >= '" & dia.ToSqlDate() & "'"
         End Function
 
         ''' <summary>
@@ -93,7 +94,7 @@ Namespace GalmelioServices.GLOBAL_
         ''' SQL that is true when the date column falls on that day, whatever its time.
         ''' </summary>
         Public Function SQLDateEqual(coluna As String, dia As Date) As String
-            Return "(" & coluna & " >= '" & dia.ToString("yyyyMMdd") & "' AND " & coluna & " < '" & dia.AddDays(1).ToString("yyyyMMdd") & "')"
+            Return "(" & coluna & " >= '" & dia.ToSqlDate() & "' AND " & coluna & " < '" & dia.AddDays(1).ToSqlDate() & "')"
         End Function
 
     End Class
