@@ -78,7 +78,7 @@ Public Class CorrigirRegistosDosHorarios
 
 
 
-        Using dt As DataTable = SQL.Q([Shared].BdItem.Basico, strSQL.FormatWith("", SQL.GetBdName([Shared].BdItem.Ident), Nothing, 2000))
+        Using dt As DataTable = SQL.Q([Shared].BdItem.Basico, strSQL.FormatWith("", SQL.GetBdName([Shared].BdItem.Ident)), Nothing, 2000)
             Dim l As New EnsinoBasico.LogService("", "")
             ' The full list is logged before any event is copied or deleted.
             l.SetLog("1193DE46-A8C6-4905-9C12-5D79760B2064", dt)

@@ -191,10 +191,10 @@ Public Class CursosVocacionaisSemPraticaSimulada
             cursoDal.AnoLectivoInicio = 2013
             cursoDal.AnoLectivoFim = 2014
         End If
-        ' If the start year is after 2014 and the end year is before it, the end becomes 2014 and
-        ' the loop runs zero times. For example, start 2016 and end 2015 becomes 2016 to 2014.
+        ' An end year before the start becomes 2014, or the start year when that is later, so the
+        ' loop runs at least once. For example, start 2016 and end 2015 becomes 2016 to 2016.
         If cursoDal.AnoLectivoFim < cursoDal.AnoLectivoInicio Then
-            cursoDal.AnoLectivoFim = 2014
+            cursoDal.AnoLectivoFim = Math.Max(2014, cursoDal.AnoLectivoInicio)
         End If
 
         For ano = cursoDal.AnoLectivoInicio To cursoDal.AnoLectivoFim

@@ -38,13 +38,12 @@ Public Class MigraParametros
             If Not log.CanRunTask(GUID) Then Exit Sub
 
 
-            ' The tables are emptied before any rows are rebuilt. Without this, each run would add
-            ' duplicates of the rows inserted below.
-            X(BdItem.Basico, "DELETE FROM C_ParametroSecundarioAnoEscolar")
-            X(BdItem.Basico, "DELETE FROM C_ParametroCurriculoDisciplinaAnoEscolar")
-            X(BdItem.Basico, "DELETE FROM C_ParametroAvaliacaoAnoEscolar")
-
-            Dim batchUpdate As New List(Of String)
+            ' The tables are emptied by the first batch, in the same call as its inserts, once
+            ' every row below is known. Without this, each run would add duplicates of the rows
+            ' inserted below.
+            Dim batchUpdate As New List(Of String) From {"DELETE FROM C_ParametroSecundarioAnoEscolar",
+                                                         "DELETE FROM C_ParametroCurriculoDisciplinaAnoEscolar",
+                                                         "DELETE FROM C_ParametroAvaliacaoAnoEscolar"}
 
             Dim parametros As DataTable = Q(BdItem.Basico, "SELECT PK_ParametroSecundario FROM C_ParametroSecundario")
             For Each parametro As DataRow In parametros.Rows
@@ -84,8 +83,7 @@ Public Class MigraParametros
                 Dim nivelEnsinoId As Integer = row.[Try]("FK_NivelEnsino", 0)
 
                 ' Every course's level must have at least one school year other than 4. Otherwise
-                ' the indexer throws and nothing is inserted, because the tables are already
-                ' emptied by then.
+                ' the indexer throws before any batch is sent, so the tables keep their rows.
                 For Each id In anosPorNivel(nivelEnsinoId)
                     batchUpdate.Add("INSERT INTO C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro, FK_AnoEscolar, Disponivel) VALUES (" & anoEscolarID & ", " & id & ", 1)")
                 Next

@@ -299,10 +299,10 @@ Public Class NotificaMediasDiferentes
                 Dim mediaComBonus = Math.Round((contadorNotas + BonusMedia) / (contadorDisciplinas + 1), MidpointRounding.AwayFromZero)
                 Dim mediaNormal = Math.Round((contadorNotas / contadorDisciplinas), MidpointRounding.AwayFromZero)
                 Dim mediaAcesso = Math.Round(((mediaNormal * 2) + mediaComBonus) / 3, 1, MidpointRounding.AwayFromZero)
-                ' The comparison is against the whole-number average. In the example, 15.0 is not
-                ' greater, so 15.0 is returned instead of the old 15.3, and the student is
-                ' reported unless 150 is stored.
-                If mediaAcesso > mediaNormal Then
+                ' The comparison is against the average returned below. In the example, 15.0 is
+                ' not greater than 15.0, so 15.0 is returned instead of the old 15.3, and the
+                ' student is reported unless 150 is stored.
+                If mediaAcesso > Math.Round(contadorNotas / contadorDisciplinas, 1, MidpointRounding.AwayFromZero) Then
                     Return mediaAcesso
                 End If
             End If

@@ -119,10 +119,10 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 		' Newest first, so row 0 is the copy that is kept.
 		Dim query As String = "select pk_horario from H_Horario where {0} order by createdon desc"
 
-		' Both sides map NULL to the same substitute: a NULL Dia in the group becomes '19000101',
-		' and isnull(Dia,'19000101') matches it.
+		' A NULL in the group matches only NULL, as GROUP BY grouped it: a NULL Dia gives
+		' "Dia is null", and a row whose Dia is '19000101' is another group.
 		Using dt = SQL.Q(BdItem.Identificadores, query.FormatWith(String.Join(" and ", Me.ListarColunasAComparar() _
-																	.Select(Function(c) "isnull({0},{1})={2}".FormatWith(c.Nome, c.NullSQL, Me.EscapeToSQL(GalmelioMais.Core.Extensions.Data.DataRows.Try(Of Object)(dr, c.Nome, c.NullDataRow)))))))
+																	.Select(Function(c) If(dr.IsNull(c.Nome), "{0} is null", "{0}={2}").FormatWith(c.Nome, c.NullSQL, Me.EscapeToSQL(GalmelioMais.Core.Extensions.Data.DataRows.Try(Of Object)(dr, c.Nome, c.NullDataRow)))))))
 			' Starting at 1 keeps the newest. For example, with 3 copies, rows 1 and 2 are
 			' deleted.
 			For i As Integer = 1 To dt.Rows.Count - 1

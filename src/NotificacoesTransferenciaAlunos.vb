@@ -29,6 +29,7 @@ Public Class NotificacoesTransferenciaAlunos
 
         Dim escola As New GalmelioDal.DALIDENT.Escola(1)
         Dim files = ws.GetListOfStudentFileNamesToCallingSchool(escola.CodigoEscola)
+        ws.Close()
 
         Dim titulo = ""
         Dim mensagem = ""

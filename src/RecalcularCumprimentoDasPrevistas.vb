@@ -123,9 +123,9 @@ Public Class RecalcularCumprimentoDasPrevistas
                 If Turno1Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turno1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
                 If Turno2Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turno2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
                 If Turno3Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turno3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
-                If Turma1Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turma1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
-                If Turma2Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turma2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
-                If Turma3Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_ofertaturno in (" & String.Join(",", Turma3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
+                If Turma1Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_turma in (" & String.Join(",", Turma1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
+                If Turma2Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_turma in (" & String.Join(",", Turma2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
+                If Turma3Momento.Count > 0 Then MomentosSemSemestreDaDataSource.Add("(fk_turma in (" & String.Join(",", Turma3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
             Loop While False
 
 CalculaProfessores:
@@ -164,12 +164,14 @@ CalculaProfessores:
 
             ' totalMomentos is an Integer, but "/" yields a Double. With zero planned lessons the
             ' quotient is Infinity, or NaN when the count is also zero, and Math.Round keeps it.
-            ' Either case is stored as 0.
+            ' Either case is stored as 0, for the red line and for the stored percentage.
             If Double.IsInfinity(PercTotalRedLine) Then PercTotalRedLine = 0
             If Double.IsNaN(PercTotalRedLine) Then PercTotalRedLine = 0
 
             Dim CumprimentosDePrevistasDS As New Dictionary(Of String, Double)()
             CumprimentosDePrevistasDS("%") = Math.Round((firstAulasLecionadas * 100) / firstTotalMomento, 2, MidpointRounding.AwayFromZero)
+            If Double.IsInfinity(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
+            If Double.IsNaN(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
 
             Dim CumprimentosDePrevistasDB As Dashboard.CumprimentoDePrevistas = New Dashboard.CumprimentoDePrevistas() With {
                 .data = Now(),
@@ -264,8 +266,8 @@ CalculaProfessores:
                             End If
                         Next
 
-                        ' In semester mode the jump skips the Continue For below. A director with
-                        ' a zero total is still stored, with a red line of 0. Only classes the
+                        ' In semester mode the jump skips the Continue For below. A teacher with a
+                        ' zero total is still stored, with 0 for both values. Only classes the
                         ' teacher directs are counted here; the offer rows in ofertasProfessor are
                         ' not added.
                         GoTo CalcAulasDados
@@ -286,9 +288,9 @@ CalculaProfessores:
                     If Turno1Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turno1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
                     If Turno2Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turno2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
                     If Turno3Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turno3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
-                    If Turma1Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turma1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
-                    If Turma2Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turma2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
-                    If Turma3Momento.Count > 0 Then dsPrevistas.Add("(fk_ofertaturno in (" & String.Join(",", Turma3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
+                    If Turma1Momento.Count > 0 Then dsPrevistas.Add("(fk_turma in (" & String.Join(",", Turma1Momento) & ") and datasumario between '" & datainicio1p.ToSqlDate & "' and '" & datafim1p.ToSqlDate & "') ")
+                    If Turma2Momento.Count > 0 Then dsPrevistas.Add("(fk_turma in (" & String.Join(",", Turma2Momento) & ") and datasumario between '" & datainicio2p.ToSqlDate & "' and '" & datafim2p.ToSqlDate & "') ")
+                    If Turma3Momento.Count > 0 Then dsPrevistas.Add("(fk_turma in (" & String.Join(",", Turma3Momento) & ") and datasumario between '" & datainicio3p.ToSqlDate & "' and '" & datafim3p.ToSqlDate & "') ")
 
                     ' Outside semester mode, a teacher with no period carrying planned lessons
                     ' gets no entry in dictPrevistas at all.
@@ -314,6 +316,8 @@ CalcAulasDados:
 
                     If Double.IsInfinity(PercTotalRedLine) Then PercTotalRedLine = 0
                     If Double.IsNaN(PercTotalRedLine) Then PercTotalRedLine = 0
+                    If Double.IsInfinity(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
+                    If Double.IsNaN(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
 
                     Dim CumprimentosDePrevistasDB = New CumprimentoDePrevistasProfessor() With {
                         .data = Now(),

@@ -19,8 +19,8 @@ Public Class SendOldLogsToArchiveDataBase
         While True
             ' Style 120 returns "yyyy-mm-dd hh:mi:ss", which CDate can read. The argument is the
             ' fallback when no row comes back. Today's date is never older than the cutoff, so an
-            ' empty table ends the loop.
-            Dim firstDateString = GalmelioMais.Core.SQL.Q(GalmelioMais.Core.Shared.BdItem.Gestao_Alunos, "select top 1 convert(varchar, CreatedOn, 120) from D_Log", GalmelioMais.Core.SQL.EmptyParam) _
+            ' empty table ends the loop. The order by reads the oldest row.
+            Dim firstDateString = GalmelioMais.Core.SQL.Q(GalmelioMais.Core.Shared.BdItem.Gestao_Alunos, "select top 1 convert(varchar, CreatedOn, 120) from D_Log order by CreatedOn", GalmelioMais.Core.SQL.EmptyParam) _
                 .FirstCell(Of String)(Now.To_yyyymmdd_ZeroPadded)
 
             Dim firstDate = CDate(firstDateString)

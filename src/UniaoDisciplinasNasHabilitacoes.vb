@@ -66,7 +66,7 @@ Public Class UniaoDisciplinasNasHabilitacoes
 
         For Each row As DataRow In tbl.Rows
             'Carrega as notas em memoria
-            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes3CicloNotas, Nota7Ano, Nota8Ano, Nota9Ano, FK_Disciplina" _
+            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes3CicloNotas, Nota7Ano, Nota8Ano, Nota9Ano, AnoLect7Ano, AnoLect8Ano, AnoLect9Ano, FK_Disciplina" _
                                                             & " FROM D_Habilitacoes3CicloNotas JOIN D_Habilitacoes3Ciclo ON FK_Habilitacoes3Ciclo = PK_Habilitacoes3Ciclo" _
                                                             & " WHERE FK_Disciplina IN (" & pkDisciplinaDe & ", " & pkDisciplinaPara & ") AND FK_Aluno = " & row.Try("FK_Aluno", 0), SQL.EmptyParam)
 
@@ -84,10 +84,10 @@ Public Class UniaoDisciplinasNasHabilitacoes
 
                     ' A source grade is copied only where the target grade is null or empty, so
                     ' existing target grades always win. Example: target 7Ano = '4', source = '5'
-                    ' keeps '4'; target 8Ano = '', source = '3' becomes '3'.
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota7Ano = '" & Replace(rowDe.Try("Nota7Ano"), "'", "''") & "' WHERE (Nota7Ano is null or nota7Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.EmptyParam)
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota8Ano = '" & Replace(rowDe.Try("Nota8Ano"), "'", "''") & "' WHERE (Nota8Ano is null or nota8Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.EmptyParam)
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota9Ano = '" & Replace(rowDe.Try("Nota9Ano"), "'", "''") & "' WHERE (Nota9Ano is null or nota9Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.EmptyParam)
+                    ' keeps '4'; target 8Ano = '', source = '3' becomes '3'. Its school year goes with it.
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota7Ano = '" & Replace(rowDe.Try("Nota7Ano"), "'", "''") & "', AnoLect7Ano = @ano WHERE (Nota7Ano is null or nota7Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect7Ano")))
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota8Ano = '" & Replace(rowDe.Try("Nota8Ano"), "'", "''") & "', AnoLect8Ano = @ano WHERE (Nota8Ano is null or nota8Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect8Ano")))
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes3CicloNotas SET Nota9Ano = '" & Replace(rowDe.Try("Nota9Ano"), "'", "''") & "', AnoLect9Ano = @ano WHERE (Nota9Ano is null or nota9Ano = '') and (PK_Habilitacoes3CicloNotas = " & rowPara.Try("PK_Habilitacoes3CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect9Ano")))
                     ' The source record is deleted only after its grades are copied. Deleting
                     ' first would lose them.
                     SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "delete D_Habilitacoes3CicloNotas where PK_Habilitacoes3CicloNotas = " & rowDe.Try("PK_Habilitacoes3CicloNotas", 0), SQL.EmptyParam)
@@ -104,7 +104,7 @@ Public Class UniaoDisciplinasNasHabilitacoes
 
         For Each row As DataRow In tbl.Rows
             'Carrega as notas em memoria
-            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes2CicloNotas, Nota5Ano, Nota6Ano, FK_Disciplina" _
+            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes2CicloNotas, Nota5Ano, Nota6Ano, AnoLect5Ano, AnoLect6Ano, FK_Disciplina" _
                                                        & " FROM D_Habilitacoes2CicloNotas JOIN D_Habilitacoes2Ciclo ON FK_Habilitacoes2Ciclo = PK_Habilitacoes2Ciclo" _
                                                        & " WHERE FK_Disciplina IN (" & pkDisciplinaDe & ", " & pkDisciplinaPara & ") AND FK_Aluno = " & row.Try("FK_Aluno", 0), SQL.EmptyParam)
 
@@ -116,8 +116,8 @@ Public Class UniaoDisciplinasNasHabilitacoes
                     strbLog.Add("2º Ciclo -> " & disciplinaPara & " -> {0} -> PK_Habilitacoes2CicloNotas = {3} - 5Ano = {1} - 6Ano = {2}".FormatWith(row.Try("FK_Aluno", 0), rowPara.Try("Nota5Ano"), rowPara.Try("Nota6Ano"), rowPara.Try("PK_Habilitacoes2CicloNotas", 0)))
 
                     ' Same fill-then-delete rule as the third cycle, for 5Ano and 6Ano.
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes2CicloNotas SET Nota5Ano = '" & Replace(rowDe.Try("Nota5Ano"), "'", "''") & "' WHERE (Nota5Ano is null or nota5Ano = '') and (PK_Habilitacoes2CicloNotas = " & rowPara.Try("PK_Habilitacoes2CicloNotas", 0) & ")", SQL.EmptyParam)
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes2CicloNotas SET Nota6Ano = '" & Replace(rowDe.Try("Nota6Ano"), "'", "''") & "' WHERE (Nota6Ano is null or nota6Ano = '') and (PK_Habilitacoes2CicloNotas = " & rowPara.Try("PK_Habilitacoes2CicloNotas", 0) & ")", SQL.EmptyParam)
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes2CicloNotas SET Nota5Ano = '" & Replace(rowDe.Try("Nota5Ano"), "'", "''") & "', AnoLect5Ano = @ano WHERE (Nota5Ano is null or nota5Ano = '') and (PK_Habilitacoes2CicloNotas = " & rowPara.Try("PK_Habilitacoes2CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect5Ano")))
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes2CicloNotas SET Nota6Ano = '" & Replace(rowDe.Try("Nota6Ano"), "'", "''") & "', AnoLect6Ano = @ano WHERE (Nota6Ano is null or nota6Ano = '') and (PK_Habilitacoes2CicloNotas = " & rowPara.Try("PK_Habilitacoes2CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect6Ano")))
                     SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "delete D_Habilitacoes2CicloNotas where PK_Habilitacoes2CicloNotas = " & rowDe.Try("PK_Habilitacoes2CicloNotas", 0), SQL.EmptyParam)
                 End If
             End Using
@@ -132,7 +132,7 @@ Public Class UniaoDisciplinasNasHabilitacoes
 
         For Each row As DataRow In tbl.Rows
             'Carrega as notas em memoria
-            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes1CicloNotas, Nota4Ano, FK_Disciplina" _
+            Using tblNotas = SQL.Q(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "SELECT PK_Habilitacoes1CicloNotas, Nota4Ano, AnoLect4Ano, FK_Disciplina" _
                                                 & " FROM D_Habilitacoes1CicloNotas JOIN D_Habilitacoes1Ciclo ON FK_Habilitacoes1Ciclo = PK_Habilitacoes1Ciclo" _
                                                 & " WHERE FK_Disciplina IN (" & pkDisciplinaDe & ", " & pkDisciplinaPara & ") AND FK_Aluno = " & row.Try("FK_Aluno", 0), SQL.EmptyParam)
 
@@ -146,7 +146,7 @@ Public Class UniaoDisciplinasNasHabilitacoes
                     strbLog.Add("1º Ciclo -> " & disciplinaPara & " -> {0} -> PK_Habilitacoes1CicloNotas = {1} - 4Ano = {2}".FormatWith(row.Try("FK_Aluno", 0), rowPara.Try("PK_Habilitacoes1CicloNotas", 0), rowPara.Try("Nota4Ano")))
 
                     ' Same fill-then-delete rule, for the single 4Ano grade.
-                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes1CicloNotas SET Nota4Ano = '" & Replace(rowDe.Try("Nota4Ano"), "'", "''") & "' WHERE (Nota4Ano is null or Nota4Ano = '') and (PK_Habilitacoes1CicloNotas = " & rowPara.Try("PK_Habilitacoes1CicloNotas", 0) & ")", SQL.EmptyParam)
+                    SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "UPDATE D_Habilitacoes1CicloNotas SET Nota4Ano = '" & Replace(rowDe.Try("Nota4Ano"), "'", "''") & "', AnoLect4Ano = @ano WHERE (Nota4Ano is null or Nota4Ano = '') and (PK_Habilitacoes1CicloNotas = " & rowPara.Try("PK_Habilitacoes1CicloNotas", 0) & ")", SQL.Parameter("@ano", rowDe("AnoLect4Ano")))
                     SQL.X(SubSonicHelper.ConnString.SubsonicProviderHelpers.Ident, "delete D_Habilitacoes1CicloNotas where PK_Habilitacoes1CicloNotas = " & rowDe.Try("PK_Habilitacoes1CicloNotas", 0), SQL.EmptyParam)
                 End If
             End Using

@@ -28,7 +28,7 @@ Public Class VerificaPAA
     End Property
 
     Public Sub Run() Implements GalmelioMais.Core.Shared.ITaskGalmelio.Run
-        ' Every exception is swallowed, so a failure sends no email and leaves no log entry.
+        ' A failure sends no email; its exception is logged rather than rethrown.
         Try
             Dim ultimaAtividade, json, licencas, versoes As DataTable
             Dim idTask As String = "84b7f99e-df39-4b2d-ad90-e4350043e80f"
@@ -68,6 +68,7 @@ Public Class VerificaPAA
             Call Email.Send(TaskName, sb, Email.EMAILS.Geral)
             _log.SetLog(idTask)
         Catch ex As Exception
+            Call New LogService(TaskName, "").SetLog(ex.ToString())
         End Try
     End Sub
 

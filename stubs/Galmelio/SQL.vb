@@ -40,6 +40,10 @@ Namespace GalmelioMais.Core
             End Using
         End Function
 
+        Public Function Q(bd As BdItem, sql As String, parametros As IEnumerable(Of SqlParameter), timeout As Integer) As DataTable
+            Return Q(GetConnectionString(bd), sql, If(parametros, EmptyParam).ToArray())
+        End Function
+
         Public Function X(bd As BdItem, sql As String, ParamArray parametros() As SqlParameter) As Integer
             Return X(GetConnectionString(bd), sql, parametros)
         End Function

@@ -30,6 +30,10 @@ Public Class HorariosOrfaosListarTests
         Assert.Equal(98, DirectCast(bd.Correr(Classe, "ListarHorarioOrfaos", #1/1/2012#, #12/31/2012#), IDictionary(Of Integer, Integer))(15))
         Assert.Equal("Horário 0", DirectCast(bd.Correr(Classe, "ListarNomesHorariosOrfaos"), Dictionary(Of Integer, String))(99))
         Assert.True(CBool(bd.Correr(Classe, "ListarSeHaCasos")))
+        ' A second row of class 99 keeps its label; class 97 gets the next.
+        bd.X("insert into H_Horario (PK_Horario, FK_Turma, CreatedOn) values (16, 99, '2024-09-01 00:00:00'), (17, 97, '2024-09-01 00:00:00')")
+        Dim nomes = DirectCast(bd.Correr(Classe, "ListarNomesHorariosOrfaos"), Dictionary(Of Integer, String))
+        Assert.Equal({"Horário 0", "Horário 1"}, {nomes(99), nomes(97)})
     End Sub
 
 End Class

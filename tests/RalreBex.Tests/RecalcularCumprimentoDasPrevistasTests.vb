@@ -2,7 +2,7 @@ Public Class RecalcularCumprimentoDasPrevistasTests
 
     ' Two teachers, one class directed by teacher 1; offer 10 (teacher 1) plans 2/2/1 lessons, offer 20 (teacher 2) plans 4 in P1.
     ' Summaries: offer 10 in P1, in P2 and in a gap between periods; offer 20 in P1 and in P3 (where it plans none).
-    Private Shared Function Preparar(semestres As Integer) As Bd
+    Private Shared Function Preparar(semestres As Integer, Optional mudancas As String = Nothing) As Bd
         Dim bd As New Bd()
         bd.X("insert into D_AnoLectivo (PK_AnoLectivo, Ano, Activo, P1DataInicio, P1DataFim, P2DataInicio, P2DataFim, P3DataInicio, P3DataFim) values (1, 2024, 1, '2024-09-01 00:00:00', '2024-12-15 00:00:00', '2025-01-05 00:00:00', '2025-03-31 00:00:00', '2025-04-10 00:00:00', '2025-06-30 00:00:00');" &
              "insert into D_Escola (PK_Escola, UsaSemestres, AnoInicialSemestres) values (1, " & semestres & ", 2024);" &
@@ -14,6 +14,7 @@ Public Class RecalcularCumprimentoDasPrevistasTests
              "(3, 1, 300, 10, 0, 0, 0, '2025-01-02 00:00:00', '09:00', '10:00'), (4, 1, 301, 20, 0, 0, 0, '2024-10-02 00:00:00', '09:00', '10:00'), (5, 1, 301, 20, 0, 0, 0, '2025-05-02 00:00:00', '09:00', '10:00');" &
              "insert into P_ProfessorPresenteSumario (PK_ProfessorPresenteSumario, FK_ProfessorSumario, FK_Professor) values (1, 1, 1), (2, 2, 1), (3, 3, 1), (4, 4, 2), (5, 5, 2);" &
              "insert into P_ProfessorFalta (PK_ProfessorFalta, FK_Professor, Aplicacao, Dia) values (1, 1, 'Outra', '2024-11-05 00:00:00')")
+        If mudancas IsNot Nothing Then bd.X(mudancas)
         bd.Correr("RecalcularCumprimentoDasPrevistas", "Run")
         Return bd
     End Function
@@ -29,6 +30,23 @@ Public Class RecalcularCumprimentoDasPrevistasTests
         Dim professores = CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistasProfessor#2024'"))
         Assert.Matches("""1"":\{[^}]*""percentagemRedLine"":0,""dSource"":\{""%"":40\}", professores)
         Assert.Matches("""2"":\{[^}]*""percentagemRedLine"":0,""dSource"":\{""%"":25\}", professores)
+    End Sub
+
+    <Fact>
+    Public Sub ClassPlanCountsSummariesOfThatClass()
+        ' The class plans 1 lesson in P3, where Ana gave summary 5 (of offer 20, which plans none there).
+        Dim bd = Preparar(0, "update M_Turma set Previstas3P = 1; update P_ProfessorPresenteSumario set FK_Professor = 1 where PK_ProfessorPresenteSumario = 5")
+        Assert.Contains("""%"":40", CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistas#2024'")))
+        Assert.Matches("""1"":\{[^}]*""dSource"":\{""%"":50\}", CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistasProfessor#2024'")))
+    End Sub
+
+    <Fact>
+    Public Sub SemesterSchoolWithoutPlanStoresZero()
+        Dim bd = Preparar(1, "update M_OfertaTurno set Previstas1P = 0, Previstas2P = 0")
+        Assert.Contains("""%"":0}", CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistas#2024'")))
+        Dim professores = CStr(bd.Valor("select Dados from Ficheiros where Id = 'CumprimentoDePrevistasProfessor#2024'"))
+        Assert.Matches("""1"":\{[^}]*""dSource"":\{""%"":0\}", professores)
+        Assert.Matches("""2"":\{[^}]*""dSource"":\{""%"":0\}", professores)
     End Sub
 
     <Fact>

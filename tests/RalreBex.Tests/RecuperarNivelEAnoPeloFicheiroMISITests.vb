@@ -17,7 +17,9 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISITests
              "insert into I_IdentAluno (PK_IdentAluno, Nome, OutroDocIdent) values (1, 'Ana Silva', '123');" &
              "insert into M_Turma (PK_Turma, AnoLectivo, FK_Ano, CreatedBy) values (1, 2013, 5, 'MoverTurmasPriCiclo2013ParaNovoDecretoLei');" &
              "insert into M_Matricula (PK_Matricula, FK_Turma, FK_Aluno, FK_SituacaoDaMatricula, FK_Nivel) values (1, 1, 1, 1, 5)")
+        Dim pastas = IO.Directory.GetDirectories(IO.Path.GetTempPath())
         bd.Correr("Regular.Aux.RecuperarNivelEAnoPeloFicheiroMISI", "Run")
+        Assert.Empty(IO.Directory.GetDirectories(IO.Path.GetTempPath()).Except(pastas).Where(Function(p) IO.File.Exists(IO.Path.Combine(p, "exp.xml"))))
         Assert.Equal("7 20F89B3D-6A89-4CBE-8A9B-3CA4F9E2EDFB", bd.Valor("select FK_Nivel || ' ' || ModifiedBy from M_Matricula"))
         Assert.Equal(2L, bd.Valor("select count(*) from D_Log where Tipo = '3C6F2B8A-F67A-407D-9064-105A5E71A9F1'"))
     End Sub

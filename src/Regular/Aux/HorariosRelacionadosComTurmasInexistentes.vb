@@ -18,14 +18,14 @@ Public Class HorariosRelacionadosComTurmasInexistentes
 
     ''' <summary>
     ''' Returns one entry per orphaned class key, counting only timetable rows with a positive PK.
-    ''' Each label's number is the entry count at the moment of assignment, starting at "Horário 0".
+    ''' Each class is labelled once, with the number of classes labelled before it, starting at "Horário 0".
     ''' </summary>
     Public Function ListarNomesHorariosOrfaos() As Dictionary(Of Integer, String)
 
         Dim result As New Dictionary(Of Integer, String)
 
         For Each keyAndValue As KeyValuePair(Of Integer, Integer) In ListarHorarioOrfaos().Where(Function(x) x.Key > 0)
-            result(keyAndValue.Value) = "Horário " + CStr(result.Count)
+            If Not result.ContainsKey(keyAndValue.Value) Then result(keyAndValue.Value) = "Horário " + CStr(result.Count)
         Next
 
 
@@ -102,6 +102,11 @@ Public Class HorariosRelacionadosComTurmasInexistentes
             " AND " & u.SQLIsBetweenParam(DALIDENT.Horario.Columns.Dia, "dataInicio", "dataTermo") &
             " AND " & DALIDENT.Horario.Columns.Fk_ActividadeNaoLectiva & " = 0",
             SQL.Parameter("pkTurma", pkTurma), SQL.Parameter("dataInicio", dataInicio.Date), SQL.Parameter("dataTermo", dataTermo.Date))
+
+        ' With no rows the IN list of the subject query below would be empty, which is no valid SQL.
+        If tableHorario.Rows.Count = 0 Then
+            Return result
+        End If
 
         Dim tableDisciplinas As DataTable = DALENSINOBASICO.DB.Select(
             "DISTINCT " & DALENSINOBASICO.Disciplina.Columns.Pk_Disciplina & " Pk_Disciplina",

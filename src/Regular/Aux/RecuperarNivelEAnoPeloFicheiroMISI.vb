@@ -41,22 +41,27 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         ' A new GUID folder per run keeps extracted files from mixing with those of another run.
         Dim tempFolder As String = IO.Path.Combine(My.Computer.FileSystem.SpecialDirectories.Temp, Guid.NewGuid.ToString)
         If Not IO.Directory.Exists(tempFolder) Then IO.Directory.CreateDirectory(tempFolder)
-        Using myStream As New MemoryStream(xmlDoUltimoFicheiro)
-            Using zip As ZipFile = ZipFile.Read(myStream)
-                ' The password has to be set before ExtractAll, because extraction is what uses
-                ' it.
-                zip.Password = "ZIP_PASSWORD_PLACEHOLDER"
-                zip.ExtractAll(tempFolder, ExtractExistingFileAction.OverwriteSilently)
-            End Using
-            Dim files() As String = Directory.GetFiles(tempFolder, "*.xml")
-            ' Only the first XML file is read; with none, the task ends without touching any
-            ' enrolment.
-            If files.Count = 0 Then Return
+        ' The folder holds the export's decrypted files, so it is deleted however the run ends.
+        Try
+            Using myStream As New MemoryStream(xmlDoUltimoFicheiro)
+                Using zip As ZipFile = ZipFile.Read(myStream)
+                    ' The password has to be set before ExtractAll, because extraction is what uses
+                    ' it.
+                    zip.Password = "ZIP_PASSWORD_PLACEHOLDER"
+                    zip.ExtractAll(tempFolder, ExtractExistingFileAction.OverwriteSilently)
+                End Using
+                Dim files() As String = Directory.GetFiles(tempFolder, "*.xml")
+                ' Only the first XML file is read; with none, the task ends without touching any
+                ' enrolment.
+                If files.Count = 0 Then Return
 
-            Dim xml As XDocument = XDocument.Load(files.First)
-            Dim alunos = Me.ListarAlunos(xml)
-            Me.GravarNivelNasMatriculas(alunos)
-        End Using
+                Dim xml As XDocument = XDocument.Load(files.First)
+                Dim alunos = Me.ListarAlunos(xml)
+                Me.GravarNivelNasMatriculas(alunos)
+            End Using
+        Finally
+            IO.Directory.Delete(tempFolder, True)
+        End Try
 
     End Sub
 

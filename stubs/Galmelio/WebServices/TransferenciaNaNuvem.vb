@@ -18,6 +18,12 @@ Namespace GalmelioServices.GalmelioMaisWS.TransferenciaNaNuvem
             Return IO.Directory.GetFiles(pasta).Select(Function(f) IO.Path.GetFileName(f)).ToList()
         End Function
 
+        ''' <summary>
+        ''' The stand-in opens no channel, so there is nothing to close.
+        ''' </summary>
+        Public Sub Close()
+        End Sub
+
     End Class
 
 End Namespace
