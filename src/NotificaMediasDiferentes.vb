@@ -293,20 +293,21 @@ Public Class NotificaMediasDiferentes
         If contadorDisciplinas < 9 Then
             Return 0
         Else
+            Dim calculoNormal = Math.Round(contadorNotas / contadorDisciplinas, 1, MidpointRounding.AwayFromZero)
             If BonusMedia > 0 Then 'nova forma
                 ' This Round overload rounds to a whole number. With the numbers above, 168/11
                 ' gives 15, 150/10 gives 15, and (30+15)/3 gives 15.0.
                 Dim mediaComBonus = Math.Round((contadorNotas + BonusMedia) / (contadorDisciplinas + 1), MidpointRounding.AwayFromZero)
                 Dim mediaNormal = Math.Round((contadorNotas / contadorDisciplinas), MidpointRounding.AwayFromZero)
                 Dim mediaAcesso = Math.Round(((mediaNormal * 2) + mediaComBonus) / 3, 1, MidpointRounding.AwayFromZero)
-                ' The comparison is against the average returned below. In the example, 15.0 is
+                ' The comparison is against the average without the bonus. In the example, 15.0 is
                 ' not greater than 15.0, so 15.0 is returned instead of the old 15.3, and the
                 ' student is reported unless 150 is stored.
-                If mediaAcesso > Math.Round(contadorNotas / contadorDisciplinas, 1, MidpointRounding.AwayFromZero) Then
+                If mediaAcesso > calculoNormal Then
                     Return mediaAcesso
                 End If
             End If
-            Return Math.Round(contadorNotas / contadorDisciplinas, 1, MidpointRounding.AwayFromZero)
+            Return calculoNormal
         End If
     End Function
 End Class

@@ -12,15 +12,9 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 
 #Region " Class 'Column' "
 
-	''' <summary>
-	''' NullSQL and NullDataRow must stand for the same value. Otherwise a group whose key holds
-	''' NULL will not match its own rows when deleting.
-	''' </summary>
 	Private Class Column
 
 		Public Property Nome As String
-		Public Property NullSQL As String
-		Public Property NullDataRow As Object
 
 	End Class
 
@@ -122,7 +116,7 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 		' A NULL in the group matches only NULL, as GROUP BY grouped it: a NULL Dia gives
 		' "Dia is null", and a row whose Dia is '19000101' is another group.
 		Using dt = SQL.Q(BdItem.Identificadores, query.FormatWith(String.Join(" and ", Me.ListarColunasAComparar() _
-																	.Select(Function(c) If(dr.IsNull(c.Nome), "{0} is null", "{0}={2}").FormatWith(c.Nome, c.NullSQL, Me.EscapeToSQL(GalmelioMais.Core.Extensions.Data.DataRows.Try(Of Object)(dr, c.Nome, c.NullDataRow)))))))
+																	.Select(Function(c) If(dr.IsNull(c.Nome), "{0} is null", "{0}={1}").FormatWith(c.Nome, Me.EscapeToSQL(dr(c.Nome)))))))
 			' Starting at 1 keeps the newest. For example, with 3 copies, rows 1 and 2 are
 			' deleted.
 			For i As Integer = 1 To dt.Rows.Count - 1
@@ -156,18 +150,18 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 	Private Function ListarColunasAComparar() As IEnumerable(Of Column)
 		' This list defines both the duplicate key and the delete filter, so adding or removing a
 		' column changes both.
-		Return {New Column With {.Nome = "Dia", .NullSQL = "'19000101'", .NullDataRow = New Date(1900, 1, 1)},
-				New Column With {.Nome = "HoraInicio", .NullSQL = "''", .NullDataRow = ""},
-				New Column With {.Nome = "HoraTermo", .NullSQL = "''", .NullDataRow = ""},
-				New Column With {.Nome = "NumeroTurno", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "GrupoApoio", .NullSQL = "''", .NullDataRow = ""},
-				New Column With {.Nome = "FK_Professor", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_Turma", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_Disciplina", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_GrupoOpcaoDisciplinar", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_ActividadeNaoLectiva", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_Sala", .NullSQL = "0", .NullDataRow = 0},
-				New Column With {.Nome = "FK_TipoDisciplina", .NullSQL = "0", .NullDataRow = 0}}
+		Return {New Column With {.Nome = "Dia"},
+				New Column With {.Nome = "HoraInicio"},
+				New Column With {.Nome = "HoraTermo"},
+				New Column With {.Nome = "NumeroTurno"},
+				New Column With {.Nome = "GrupoApoio"},
+				New Column With {.Nome = "FK_Professor"},
+				New Column With {.Nome = "FK_Turma"},
+				New Column With {.Nome = "FK_Disciplina"},
+				New Column With {.Nome = "FK_GrupoOpcaoDisciplinar"},
+				New Column With {.Nome = "FK_ActividadeNaoLectiva"},
+				New Column With {.Nome = "FK_Sala"},
+				New Column With {.Nome = "FK_TipoDisciplina"}}
 
 	End Function
 
