@@ -77,15 +77,13 @@ Public Class MigraParametros
             Dim disciplinasECursos As DataTable = Q(BdItem.Basico, "select FK_NivelEnsino, PK_ParametroCurriculoDisciplina from C_Curso join C_MatrizCurricular on PK_Curso = FK_Curso join C_ParametroCurriculoDisciplina on PK_MatrizCurricular = FK_MatrizCurricular")
 
             For Each row As DataRow In disciplinasECursos.Rows
-                ' Despite its name, this holds the curriculum parameter key, which is written to
-                ' FK_Parametro.
-                Dim anoEscolarID As Integer = row.[Try]("PK_ParametroCurriculoDisciplina", 0)
+                Dim parametroCurriculo As Integer = row.[Try]("PK_ParametroCurriculoDisciplina", 0)
                 Dim nivelEnsinoId As Integer = row.[Try]("FK_NivelEnsino", 0)
 
                 ' Every course's level must have at least one school year other than 4. Otherwise
                 ' the indexer throws before any batch is sent, so the tables keep their rows.
                 For Each id In anosPorNivel(nivelEnsinoId)
-                    batchUpdate.Add("INSERT INTO C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro, FK_AnoEscolar, Disponivel) VALUES (" & anoEscolarID & ", " & id & ", 1)")
+                    batchUpdate.Add("INSERT INTO C_ParametroCurriculoDisciplinaAnoEscolar (FK_Parametro, FK_AnoEscolar, Disponivel) VALUES (" & parametroCurriculo & ", " & id & ", 1)")
                 Next
             Next
 

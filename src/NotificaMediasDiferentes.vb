@@ -6,17 +6,17 @@ Imports GalmelioMais.Core.Extensions.Data
 Imports GalmelioMais.Core.Extensions.Collections
 
 ''' <summary>
-''' Runs at most once: a d_log row tagged with WhereHash marks the check as done, and every later
+''' Runs at most once: a d_log row tagged with idTask marks the check as done, and every later
 ''' call returns straight away.
 ''' </summary>
 Public Class NotificaMediasDiferentes
     Public Sub Run()
         ' This value is both the guard's lookup key and the marker inserted at the end, so
         ' changing it makes the check run again.
-        Dim WhereHash = "a9a85567-dbef-4375-b7b6-c1df21da9196"
+        Dim idTask = "a9a85567-dbef-4375-b7b6-c1df21da9196"
 
         ' Any existing log row with this tag, from any earlier run, stops the task here.
-        If SQL.Q(BdItem.MACROICE, $"select * from d_log where tipo = '{WhereHash}'", SQL.EmptyParam).Rows.Count > 0 Then Return
+        If SQL.Q(BdItem.MACROICE, $"select * from d_log where tipo = '{idTask}'", SQL.EmptyParam).Rows.Count > 0 Then Return
 
         Dim possiveis = SQL.Q(BdItem.DPM, "select FK_Aluno from D_HabilitacoesSecundario where Despacho = 1", SQL.EmptyParam).Distinct(Of Integer)()
         If possiveis.Any Then
@@ -59,7 +59,7 @@ Public Class NotificaMediasDiferentes
         End If
         ' The run is marked done even when there are no candidates or no differences. If anything
         ' above throws, nothing is logged, so the next run tries again.
-        SQL.Q(BdItem.MACROICE, $"insert into d_log (tipo) values ('{WhereHash}')", SQL.EmptyParam)
+        SQL.Q(BdItem.MACROICE, $"insert into d_log (tipo) values ('{idTask}')", SQL.EmptyParam)
     End Sub
 
     ''' <summary>

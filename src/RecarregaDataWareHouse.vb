@@ -36,28 +36,28 @@ Public Class RecarregaDataWareHouse
         ' SUBSTRING from position 15 skips the 14-character prefix "DataWareHouse#", so an id
         ' "DataWareHouse#2019" yields 2019. This assumes the id starts with that prefix. A
         ' remainder that is not an integer makes the CAST fail the whole query.
-        Dim countries = Q(BdItem.Imagens, "SELECT CAST( SUBSTRING ( id ,15 , len(id) ) AS INT ) ano   FROM Ficheiros where id like '%DataWareHouse#%'", GalmelioMais.Core.SQL.EmptyParam).Distinct("ano")
+        Dim anos = Q(BdItem.Imagens, "SELECT CAST( SUBSTRING ( id ,15 , len(id) ) AS INT ) ano   FROM Ficheiros where id like '%DataWareHouse#%'", GalmelioMais.Core.SQL.EmptyParam).Distinct("ano")
 
         Dim logService As New LogService("TaskUpdater", "")
 
         ' Each year runs in its own Try, so a failure is logged and the next year still runs.
-        For Each countryID In countries
+        For Each ano In anos
             Try
                 logService.SetLog("Recalculo ", "Inicio o recalculo", Nothing, "")
 
                 ' The warehouse is built and serialised before anything is deleted, so a loader
                 ' failure leaves the stored copy untouched.
-                Dim wareHouse = New DataWareHouseLoader(countryID, IsAçores, nif, Nothing).GetWareHouse.ToJson()
+                Dim wareHouse = New DataWareHouseLoader(ano, IsAçores, nif, Nothing).GetWareHouse.ToJson()
 
                 logService.SetLog("Recalculo ", "Inicia o apagar", Nothing, "")
 
                 ' If SaveDB throws after this delete, the year has no stored warehouse until a
                 ' later run; the outer Catch only logs.
-                FilesDataWareHouse.Delete(countryID)
+                FilesDataWareHouse.Delete(ano)
 
                 logService.SetLog("Recalculo ", "Guarda DW", Nothing, "")
 
-                FilesDataWareHouse.SaveDB(countryID, wareHouse)
+                FilesDataWareHouse.SaveDB(ano, wareHouse)
 
                 Dim temProf = SubSistema.TemProfissional(False)
 
@@ -66,7 +66,7 @@ Public Class RecarregaDataWareHouse
                 ' closing log entries.
                 Try
                     If temProf Then
-                        GalmelioProfissionalDAL.EstatisticaProfissional.ResetAll(countryID)
+                        GalmelioProfissionalDAL.EstatisticaProfissional.ResetAll(ano)
                     End If
                 Catch ex As Exception
                     logService.SetLog("Recalculo ", "Erro Profissional » " & ex.ToString, Nothing, "")

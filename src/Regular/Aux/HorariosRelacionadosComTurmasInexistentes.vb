@@ -41,23 +41,23 @@ Public Class HorariosRelacionadosComTurmasInexistentes
     ''' </summary>
     Public Function ListarHorarioDaTurma(pkTurma As Integer, dataInicio As Date, dataTermo As Date) As List(Of GalmelioServices.DALDTOs.DTOHorario)
 
-        Dim dicuu As New Dictionary(Of String, GalmelioServices.DALDTOs.DTOHorario)
+        Dim grupos As New Dictionary(Of String, GalmelioServices.DALDTOs.DTOHorario)
 
         For Each dto As GalmelioServices.DALDTOs.DTOHorario In ListarHorarioDaTurmaInexistente(pkTurma, dataInicio, dataTermo)
 
             Dim key As String
             key = dto.Dia.To_ddmmyyyy_ZeroPadded & dto.HoraInicio & dto.HoraTermo & dto.FK_Disciplina & dto.NumeroTurno & dto.FK_GrupoOpcaoDisciplinar & dto.FK_TipoDisciplina
 
-            If Not dicuu.ContainsKey(key) Then
-                dicuu(key) = dto
+            If Not grupos.ContainsKey(key) Then
+                grupos(key) = dto
             End If
 
             ' This runs for the first row of a key too, so Agrupado always holds every merged row.
-            dicuu(key).Agrupado.Add(New GalmelioServices.DALDTOs.DTOHorarioAgrupado(dto.PK_Horario, dto.FK_Professor, 0, dto.Professor, 0))
+            grupos(key).Agrupado.Add(New GalmelioServices.DALDTOs.DTOHorarioAgrupado(dto.PK_Horario, dto.FK_Professor, 0, dto.Professor, 0))
 
         Next
 
-        Return dicuu.Values.ToList
+        Return grupos.Values.ToList
 
     End Function
 
@@ -298,8 +298,8 @@ Public Class HorariosRelacionadosComTurmasInexistentes
            .Where(DALIDENT.Horario.Columns.Pk_Horario).In(pks) _
            .ExecuteDataSet.Tables(0)
 
-            Dim u As New GalmelioServices.EnsinoBasico.LogService(user, ip)
-            u.SetLog("3F3F9278-3355-4370-98E9-D579660803CF", tableHorario)
+            Dim log As New GalmelioServices.EnsinoBasico.LogService(user, ip)
+            log.SetLog("3F3F9278-3355-4370-98E9-D579660803CF", tableHorario)
 
         End Using
 
