@@ -224,8 +224,7 @@ Public Class MoverTurmasPriCiclo2014ParaNovoDecretoLei
 			Where(DistribuicaoCurricular.Columns.Fk_MatrizCurricular, newMatrixID).
 			Load()
 
-		For Each m In oldMatrixDistribuitionCollection
-			Dim oldDistribuition = m
+		For Each oldDistribuition In oldMatrixDistribuitionCollection
 			' Distributions are paired by year. The first match is used.
 			Dim newDistribuition = newMatrixDistribuitionCollection.FirstOrDefault(
 								Function(x) x.Fk_Ano = oldDistribuition.Fk_Ano)
@@ -237,7 +236,7 @@ Public Class MoverTurmasPriCiclo2014ParaNovoDecretoLei
 			If dist.IsNew Then
 				Continue For
 			End If
-			dist.Fk_TipoAvaliacao = m.Fk_TipoAvaliacao
+			dist.Fk_TipoAvaliacao = oldDistribuition.Fk_TipoAvaliacao
 			dist.Save(TaskName)
 		Next
 	End Sub

@@ -181,7 +181,7 @@ Public Class NotificaMediasDiferentes
             ' The bonus acts as one extra subject. For example, a sum of 150 over 10 subjects
             ' gives 15.0; with a bonus of 18 it gives 168/11, rounded to 15.3, which is returned.
             If BonusMedia > 0 Then
-                Dim calculoComBonus = Math.Round((CDbl(contadorNotas + BonusMedia) / CDbl((contadorDisciplinas + 1))), 1, MidpointRounding.AwayFromZero)
+                Dim calculoComBonus = Math.Round((contadorNotas + BonusMedia) / (contadorDisciplinas + 1), 1, MidpointRounding.AwayFromZero)
                 If calculoComBonus > calculoNormal Then
                     Return calculoComBonus
                 End If

@@ -63,10 +63,7 @@ Public Class NotificacaoDeRegistosDuplicadosNosHorarios
 				' No e-mail is sent when there are no duplicates, but the run is still logged.
 				If dt.Rows.Count > 0 Then
 
-					Dim tableHTML As String = dt.ToHTML(1)
-					Dim fromName As String = Me.TaskName
-
-					Email.Send(fromName, tableHTML, Email.EMAILS.CyleRo)
+					Email.Send(Me.TaskName, dt.ToHTML(1), Email.EMAILS.CyleRo)
 
 				End If
 

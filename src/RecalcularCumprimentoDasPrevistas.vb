@@ -150,7 +150,6 @@ CalculaProfessores:
 
             'CUMPRIMENTO
             Dim firstAulasLecionadas = aulasLecionadas.FirstCell(0)
-            Dim firstTotalMomento = totalMomentos
 
             'Calcular
             Dim PercTotalRedLine As Double
@@ -159,8 +158,8 @@ CalculaProfessores:
             ' Worked example: planned P1 30, P2 28, P3 22 give a total of 80. With 60 lessons
             ' taught that is 75.00%, and 12 absences give a red line of 15 (the red line is
             ' rounded to a whole number).
-            CumprimentosDePrevistas("%") = Math.Round((firstAulasLecionadas * 100) / firstTotalMomento, 2, MidpointRounding.AwayFromZero)
-            PercTotalRedLine = Math.Round((restoFalta * 100) / firstTotalMomento, 0, MidpointRounding.AwayFromZero)
+            CumprimentosDePrevistas("%") = Math.Round((firstAulasLecionadas * 100) / totalMomentos, 2, MidpointRounding.AwayFromZero)
+            PercTotalRedLine = Math.Round((restoFalta * 100) / totalMomentos, 0, MidpointRounding.AwayFromZero)
 
             ' totalMomentos is an Integer, but "/" yields a Double. With zero planned lessons the
             ' quotient is Infinity, or NaN when the count is also zero, and Math.Round keeps it.
@@ -169,7 +168,7 @@ CalculaProfessores:
             If Double.IsNaN(PercTotalRedLine) Then PercTotalRedLine = 0
 
             Dim CumprimentosDePrevistasDS As New Dictionary(Of String, Double)()
-            CumprimentosDePrevistasDS("%") = Math.Round((firstAulasLecionadas * 100) / firstTotalMomento, 2, MidpointRounding.AwayFromZero)
+            CumprimentosDePrevistasDS("%") = Math.Round((firstAulasLecionadas * 100) / totalMomentos, 2, MidpointRounding.AwayFromZero)
             If Double.IsInfinity(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
             If Double.IsNaN(CumprimentosDePrevistasDS("%")) Then CumprimentosDePrevistasDS("%") = 0
 

@@ -30,7 +30,7 @@ Public Class RecarregaDataWareHouse
         Dim escola As New GalmelioDal.DALIDENT.Escola(1)
 
         ' The flag is True only when the school's Fk_Dre is 6.
-        Dim IsAçores = If(escola.Fk_Dre = 6, True, False)
+        Dim IsAçores = (escola.Fk_Dre = 6)
         Dim nif As String = escola.Nif
 
         ' SUBSTRING from position 15 skips the 14-character prefix "DataWareHouse#", so an id

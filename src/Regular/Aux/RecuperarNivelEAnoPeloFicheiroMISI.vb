@@ -71,8 +71,7 @@ Public Class RecuperarNivelEAnoPeloFicheiroMISI
         ' returns.
         Dim log As List(Of GalmelioServices.DALDTOs.DTOExpRegularMISILOG) = exportacaoMISIService.DaLOGExpMISI(0, 2013)
         If log.Count = 0 Then Return Nothing
-        Dim logLatest As DTOExpRegularMISILOG = log.First
-        Return logLatest.FicheiroXML
+        Return log.First.FicheiroXML
     End Function
 
     Private Function ListarAlunos(xml As XDocument) As List(Of Aluno)
