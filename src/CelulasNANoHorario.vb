@@ -17,9 +17,9 @@ Public Class CelulasNANoHorario
     ''' non-lesson activity and an empty GrupoApoio. Rows with a null GrupoApoio never match "= ''".
     ''' </summary>
     Public Shared Sub Notify()
-        Dim e As New LogService(TaskID, "")
+        Dim log As New LogService(TaskID, "")
 
-        If e.CanRunTask(TaskID) = False Then Exit Sub
+        If log.CanRunTask(TaskID) = False Then Exit Sub
 
         Using table As DataTable = SQL.Q(BdItem.DB9, "select * from H_Horario where isnull(FK_Disciplina, 0) = 0 and isnull(FK_Turma,0) <> 0 and ISNULL(FK_ActividadeNaoLectiva,0) = 0 and GrupoApoio = '' and Dia > '20160901'", SQL.EmptyParam)
 
@@ -37,7 +37,7 @@ Public Class CelulasNANoHorario
         End Using
 
         ' Logged whether or not an e-mail was sent. An exception above skips the log.
-        e.SetLog(TaskID)
+        log.SetLog(TaskID)
 
     End Sub
 
